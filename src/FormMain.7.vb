@@ -1,0 +1,125 @@
+Option Strict Off
+Option Explicit On
+
+Partial Public Class FormMain
+	Inherits System.Windows.Forms.Form
+
+    ''' <summary>
+    ''' Maps a step-type name to the title shown in the editor. Titles are written out by hand, not
+    ''' derived by dropping "Type" and splitting words: "CommandType" gives "Command Execute",
+    ''' "LoopXdwPageType" gives "Loop DocuWorks Page", and "OcrType" gives "Optical Character
+    ''' Reader". A new step type therefore needs its own Case here.
+    ''' </summary>
+    Private Function GetProcTitleSubText(aProcType As String) As String
+        ' Each Case compares the whole string, so "LoopType" never catches "LoopFileType" and
+        ' "IfType" never catches "IfThenType". Reordering the cases has no effect on the result.
+        Select Case aProcType
+            Case "HomeType"
+                GetProcTitleSubText = "Home"
+            Case "SequentialNumberListType"
+                GetProcTitleSubText = "Sequential Number List"
+            Case "SequentialNumberType"
+                GetProcTitleSubText = "Sequential Number"
+            Case "DatabaseListType"
+                GetProcTitleSubText = "Database List"
+            Case "DatabaseType"
+                GetProcTitleSubText = "Database"
+            Case "MailServerListType"
+                GetProcTitleSubText = "Mail Server List"
+            Case "MailServerType"
+                GetProcTitleSubText = "Mail Server"
+            Case "BatchListType"
+                GetProcTitleSubText = "Batch List"
+            Case "BatchType"
+                GetProcTitleSubText = "Batch"
+            Case "LoopFileType"
+                GetProcTitleSubText = "Loop File"
+            Case "LoopTextType"
+                GetProcTitleSubText = "Loop Text"
+            Case "LoopRecordType"
+                GetProcTitleSubText = "Loop Record"
+            Case "LoopType"
+                GetProcTitleSubText = "Loop"
+            Case "LoopProcessType"
+                GetProcTitleSubText = "Loop Process"
+            Case "LoopXdwPageType"
+                GetProcTitleSubText = "Loop DocuWorks Page"
+            Case "LoopXdwAnnotationType"
+                GetProcTitleSubText = "Loop DocuWorks Annotation"
+            Case "CommandType"
+                GetProcTitleSubText = "Command Execute"
+            Case "CreateFolderType"
+                GetProcTitleSubText = "Create Folder"
+            Case "ConvertPdfType"
+                GetProcTitleSubText = "Convert PDF"
+            Case "CommentType"
+                GetProcTitleSubText = "Comment"
+            Case "MacroType"
+                GetProcTitleSubText = "Macro Execute"
+            Case "ReadTextType"
+                GetProcTitleSubText = "Read Text"
+            Case "WriteTextOpenType"
+                GetProcTitleSubText = "Open Text File For Writing"
+            Case "WriteTextType"
+                GetProcTitleSubText = "Write Text"
+            Case "WriteTextCloseType"
+                GetProcTitleSubText = "Close Text File For Writing"
+            Case "ExecuteSqlType"
+                GetProcTitleSubText = "Execute SQL"
+            Case "DbConnectType"
+                GetProcTitleSubText = "Connect Database"
+            Case "IfType"
+                GetProcTitleSubText = "If"
+            Case "IfThenType"
+                GetProcTitleSubText = "If Then"
+            Case "IfElseType"
+                GetProcTitleSubText = "If Else"
+            Case "SearchFileType"
+                GetProcTitleSubText = "Search Files"
+            Case "SearchProcessType"
+                GetProcTitleSubText = "Search Process"
+            Case "ArchiveType"
+                GetProcTitleSubText = "Archive"
+            Case "OpenXdwType"
+                GetProcTitleSubText = "Open DocuWorks File"
+            Case "CloseXdwType"
+                GetProcTitleSubText = "Close DocuWorks File"
+            Case "XdwGetAnnotationType"
+                GetProcTitleSubText = "Get Annotations"
+            Case "FileMoveType"
+                GetProcTitleSubText = "Move File"
+            Case "FileCopyType"
+                GetProcTitleSubText = "Copy File"
+            Case "DeleteFileType"
+                GetProcTitleSubText = "Delete File"
+            Case "FolderType"
+                GetProcTitleSubText = "Folder"
+            Case "PasteAnnoTextType"
+                GetProcTitleSubText = "Paste Text Annotation"
+            Case "PasteAnnoQrType"
+                GetProcTitleSubText = "Paste QR Code Annotation"
+            Case "PasteAnnoImageType"
+                GetProcTitleSubText = "Paste Image Annotation"
+            Case "PasteAnnoRectType"
+                GetProcTitleSubText = "Paste Rectangle Annotation"
+            Case "PasteAnnoStraightLineType"
+                GetProcTitleSubText = "Paste Straight Line Annotation"
+            Case "PrintXdwType"
+                GetProcTitleSubText = "Print DocuWorks File"
+            Case "ImagingXdwType"
+                GetProcTitleSubText = "Image DocuWorks File"
+            Case "DecodeQrType"
+                GetProcTitleSubText = "Decode QR Code"
+            Case "OcrType"
+                GetProcTitleSubText = "Optical Character Reader"
+            Case "ConvertXdwType"
+                GetProcTitleSubText = "Convert DocuWorks File"
+            ' Any name not listed, including an empty string or Nothing, yields an empty title
+            ' rather than an error. An unknown type therefore shows a blank subtitle instead of
+            ' stopping the editor.
+            Case Else
+                GetProcTitleSubText = ""
+        End Select
+    End Function
+
+End Class
