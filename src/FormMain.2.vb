@@ -283,7 +283,7 @@ Partial Public Class FormMain
             ' Only the stack trace is shown. The output may already be partly written if the
             ' failure came during rendering.
             Me.Invoke(Sub()
-                          MessageBox.Show(exp.StackTrace)
+                          MessageBoxEx.Show(Me, exp.Message, "DocumentToolOfeDocArrangement", exp)
                       End Sub)
         End Try
     End Sub

@@ -542,4 +542,14 @@ Partial Public Class FormMain
         End Try
     End Sub
 
+    Private Delegate Sub VoidHandler()
+
+    ''' <summary>
+    ''' Shows a failure of the report as FormMain's other failures are shown, and clears the status.
+    ''' </summary>
+    Private Sub writeResultMessage(aMessage As String)
+        MessageBoxEx.Show(Me, aMessage, "DocumentToolOfeDocArrangement", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1)
+        lblStatus.Text = ""
+    End Sub
+
 End Class

@@ -31,7 +31,7 @@ Partial Public Class FormMain
         End If
         Dim lFileSystem As New FileSystemClass
         With lFileSystem
-            .FindOption = FileSystemClass.eFindOption.FullPath + FileSystemClass.eFindOption.Directory + FileSystemClass.eFindOption.File + FileSystemClass.eFindOption.Attribute + FileSystemClass.eFindOption.SubDirectory
+            .FindOption = FileSystemClass.eFindOption.Folder + FileSystemClass.eFindOption.Attribute + FileSystemClass.eFindOption.SearchSubFolder
         End With
         With lFileSystem
             .GetFolders(txtTopFolderPath.Text, "*", True)
@@ -57,10 +57,10 @@ Partial Public Class FormMain
             Dim lExt As String = lFileSystem.Data(lKey1).DataValue(3)
             Dim lDifference As String = GetDifference(lFullPath, txtTopFolderPath.Text)
             ' A set Directory bit in column 3 marks a folder; anything else is a file.
-            If (lExt And FileSystemClass.eFindOption.Directory) = FileSystemClass.eFindOption.Directory Then
+            If (lExt And FileSystemClass.eAttribute.Directory) = FileSystemClass.eAttribute.Directory Then
                 ' Dropping the last "\segment" gives the parent key: "C:\Docs\A\B" becomes
                 ' "C:\Docs\A".
-                lData.AddReference(lData.DataReference(Regex.Replace(lFullPath, "\\[^\\]+$", "")).CreateThread("List").CreateThread(""), lFullPath)
+                lData.AddReference(lData.DataReference(Regex.Replace(lFullPath, "[\\/][^\\/]+$", "")).CreateThread("List").CreateThread(""), lFullPath)
                 lData.DataReference(lFullPath).AddData(GetFolder(lDifference), "Name")
                 lData.DataReference(lFullPath).AddData("Folder", "Type")
                 lData.DataReference(lFullPath).AddData(lFullPath, "FullPath")
@@ -87,7 +87,7 @@ Partial Public Class FormMain
     End Function
 
     Private Function GetFolder(aPath As String) As String
-        Return CommonLibClass.GetStringWithRegEx(aPath, "([^\\]+)$", RegexOptions.None)
+        Return CommonLibClass.GetStringWithRegEx(aPath, "([^\\/]+)$", RegexOptions.None)
     End Function
 
     Private Function GetDifference(aString1 As String, aString2 As String) As String

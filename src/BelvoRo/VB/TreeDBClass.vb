@@ -1835,7 +1835,7 @@ Public Class TreeDBClass
     ''' <param name="aString"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function Split(ByVal aString As String) As String()
+    Public Shared Function Split(ByVal aString As String) As String()
         With New ArrayList
             Dim pString As String = ""
             Dim pNextString As String

@@ -1,0 +1,73 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class FormMainTests
+    Public Sub New()
+        MessageBoxEx.Suppress = True
+    End Sub
+
+    <Fact>
+    Sub CommandLine_MissingInputOrOnlyTheFlag_Exits2AndWritesNothing()
+        Dim aFolder As String = NewTempFolder()
+        Dim aOutput As String = Path.Combine(aFolder, "out.html")
+        Dim aResult = RunCli(Path.Combine(aFolder, "none.ini"), aOutput)
+        Assert.Equal(2, aResult.Item1)
+        Assert.Contains("が見つかりません", aResult.Item2)
+        Assert.False(File.Exists(aOutput))
+        Assert.Equal(2, RunCli("/NOFOLDER").Item1)
+    End Sub
+
+    <Fact>
+    Sub Window_OpensWithItsControls()
+        Using aForm As New FormMain
+            aForm.Show()
+            Assert.True(aForm.Visible)
+            Assert.Equal("設定ファイル", aForm.Label1.Text)
+            Assert.Equal("出力ファイル", aForm.Label2.Text)
+            Assert.Equal("トップフォルダ", aForm.Label3.Text)
+            Assert.Equal("フォルダ構成を出力しない", aForm.chkFolder.Text)
+            Assert.Equal("レポート出力", aForm.btnWriteReport.Text)
+            Assert.True(aForm.StatusStrip1.Items.Contains(aForm.lblStatus))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub DragDrop_FileFillsInputAndOutput_FolderFillsTopFolder()
+        Dim aFolder As String = NewTempFolder()
+        Dim aFile As String = Path.Combine(aFolder, "setting.ini")
+        File.WriteAllText(aFile, "")
+        Using aForm As New FormMain
+            Raise(aForm.txtIniFilePath, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {aFile}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+            Assert.Equal(aFile, aForm.txtIniFilePath.Text)
+            Assert.Equal(Path.Combine(aFolder, "eDocArrangement仕様書.html"), aForm.txtOutputFilePath.Text)
+            Raise(aForm.txtTopFolderPath, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {aFolder}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+            Assert.Equal(aFolder, aForm.txtTopFolderPath.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub Window_ClosedAndOpenedAgain_PutsBackItsValues()
+        Dim aOldConfig As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", NewTempFolder())
+        Try
+            Dim aForm As New FormMain
+            aForm.Show()
+            aForm.txtIniFilePath.Text = "/data/a.ini"
+            aForm.txtOutputFilePath.Text = "/data/a.html"
+            aForm.txtTopFolderPath.Text = "/data/top"
+            aForm.chkFolder.Checked = True
+            aForm.Width = 640
+            aForm.Close()
+            Assert.True(File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "/BelvoRo/eDocArrangementTool/DocumentToolOfeDocArrangement.txt"))
+            Using aAgain As New FormMain
+                aAgain.Show()
+                Assert.Equal("/data/a.ini", aAgain.txtIniFilePath.Text)
+                Assert.Equal("/data/a.html", aAgain.txtOutputFilePath.Text)
+                Assert.Equal("/data/top", aAgain.txtTopFolderPath.Text)
+                Assert.True(aAgain.chkFolder.Checked)
+                Assert.Equal(640, aAgain.Width)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", aOldConfig)
+        End Try
+    End Sub
+End Class
