@@ -280,8 +280,8 @@ Partial Public Class FormMain
                       End Sub)
 
         Catch exp As Exception
-            ' Only the stack trace is shown. The output may already be partly written if the
-            ' failure came during rendering.
+            ' The message is shown with the exception's detail. The output may already be partly
+            ' written if the failure came during rendering.
             Me.Invoke(Sub()
                           MessageBoxEx.Show(Me, exp.Message, "DocumentToolOfeDocArrangement", exp)
                       End Sub)
