@@ -36,4 +36,53 @@ Public Class TreeDBClassTests
         Assert.Contains("出力に失敗しました。", aResult.Item2)
         Assert.False(File.Exists(aOutput))
     End Sub
+
+    <Fact>
+    Sub Cache_KeepsNoMissOrDeeperValueForAKey_AndClearsWithNoDataLimit()
+        Dim aFile As String = Path.Combine(NewTempFolder(), "eDocArrangement2.db")
+        Dim aA As TreeDBClass = New TreeDBClass(aFile).CreateThread("A")
+        aA.CreateThread("B").AddData("deep", "K")
+        aA.AddData("top", "K")
+        Assert.Equal("deep", aA.DataValueOfPath("\B\K\"))
+        Assert.Equal("top", aA.DataValue("K"))
+        Assert.False(aA.Exists("C"))
+        Assert.Throws(Of ArgumentException)(Function() aA.Thread("C"))
+        aA.CreateThread("C")
+        Assert.True(aA.Exists("C"))
+
+        Dim aNoData As TreeDBClass = New TreeDBClass(aFile, 0).Thread("A")
+        Assert.Equal(3, aNoData.Count)
+        aNoData.Clear()
+        Assert.Equal(0, aNoData.Count)
+    End Sub
+
+    <Fact>
+    Sub MovesSortsAndCopies_PutEachEntryWhereAsked()
+        Dim aFolder As String = NewTempFolder()
+        Dim aDb As New TreeDBClass(Path.Combine(aFolder, "a.db"))
+        Dim aList As TreeDBClass = aDb.CreateThread("List")
+        For Each aKey As String In {"x", "y", "a\b", "c"}
+            aList.AddData("v", aKey)
+        Next
+        aList.MoveData("c", 3)
+        aList.InsertData(1, "first")
+        Assert.Equal({"4", "x", "y", "c", "a\b"}, aList.Keys.ToArray())
+
+        Dim aSorted As TreeDBClass = aDb.CreateThread("Sorted")
+        aSorted.CreateThread("p").AddData("2", "n")
+        aSorted.CreateThread("q").AddData("1", "n")
+        aSorted.SortEx(New List(Of TreeDBClass.SortExArgument) From {New TreeDBClass.SortExArgument("n")}, False)
+        Assert.Equal({"p", "q"}, aSorted.Keys.ToArray())
+        Assert.Equal(2, aSorted.GetLineNumber("q", New List(Of String), "", Nothing))
+
+        aDb.CreateThread("A").CreateThread("x").CreateThread("A").AddData("v", "k")
+        aDb.MoveThread("\A\", "\B\")
+        Assert.Equal("v", aDb.ThreadOfPath("\B\x\A\").DataValue("k"))
+        Assert.Equal("\B\x\", aDb.ThreadOfPath("\B\x\").GetPathOfKey())
+        Dim aOther As New TreeDBClass(Path.Combine(aFolder, "b.db"))
+        Assert.Equal(0, aOther.Count)
+        aDb.CopyThread("\B\", "\C\", aOther)
+        Assert.Equal(1, aOther.Count)
+        Assert.Equal("v", aOther.ThreadOfPath("\C\x\A\").DataValue("k"))
+    End Sub
 End Class

@@ -223,7 +223,7 @@ Public Class TreeDBClass
                 ' Drops the trailing "\" of CurrentPath so the leading "\" of aPath joins without
                 ' doubling.
                 Dim pBeforePath As String = Left(Me.mCurrentPath, Len(Me.mCurrentPath) - 1)
-                Dim pCache As Cache.Element = Me.mCache.Data(pKeys(0), pKeys(1))
+                Dim pCache As Cache.Element = Me.mCache.Data(pBeforePath & pKeys(0), Me.UnEscapeKey(pKeys(1)))
                 If pCache?.Value Is Nothing = False Then
                     Return pCache.Value
                 End If
@@ -240,7 +240,7 @@ Public Class TreeDBClass
                         Dim pKey As String = Me.UnEscapeKey(args.Field.GetString("itemkey"))
                         Dim pValue2 As String = args.Field.GetString("itemvalue")
                         pValue = pValue2
-                        Me.mCache.Data(Me.mCurrentPath, pKey) = New Cache.Element() With {
+                        Me.mCache.Data(pBeforePath & pKeys(0), pKey) = New Cache.Element() With {
                             .Type = pType,
                             .Value = pValue2
                         }
@@ -361,10 +361,9 @@ Public Class TreeDBClass
                         .Type = eDataType.Thread,
                         .Value = ""
                     }
-                ElseIf pCache.Value Is Nothing = False Then
-                    If pCache.Type <> eDataType.Thread Then
-                        Throw New ArgumentException("スレッドが存在しません。Key:" & aKey & " CurrentPath:" & Me.mCurrentPath)
-                    End If
+                ElseIf pCache.Value Is Nothing OrElse pCache.Type <> eDataType.Thread Then
+                    ' A cached miss (Value Nothing) or a data item is not a thread.
+                    Throw New ArgumentException("スレッドが存在しません。Key:" & aKey & " CurrentPath:" & Me.mCurrentPath)
                 End If
                 ' The child shares the connection and cache. Its path appends the escaped key and
                 ' a trailing "\", e.g. "\root\" with key "a\b" gives "\root\a\\b\".
@@ -576,8 +575,8 @@ Public Class TreeDBClass
                 .CurrentPath = Me.mCurrentPath & If(aKey = "", pSortNo, pKey) & "\",
                 .Parent = Me
             }
-            ' Only the counts are reset here; positions already cached are kept.
-            Me.mCache.ClearCount(Me.mCurrentPath)
+            ' A miss cached for the key by Exists is dropped, and with it the positions and counts.
+            Me.mCache.RemoveData(Me.mCurrentPath, If(aKey = "", pSortNo, aKey))
             pResult = pDB
         Catch ex As Exception
             Throw New Exception("CreateThread:" & ex.Message & "Key:" & aKey & " CurrentPath:" & Me.mCurrentPath)
@@ -612,6 +611,8 @@ Public Class TreeDBClass
 
     Public Sub InsertData(ByVal aIndex As Integer, ByVal aData As String, Optional ByVal aKey As String = "")
         Try
+            ' An empty key is given the name AddData would generate, so that the move finds it.
+            If aKey = "" Then aKey = Me.GetMaxSortOrder(Me.EscapeString(Me.mCurrentPath))
             Me.AddData(aData, aKey)
             Me.MoveData(aKey, aIndex)
         Catch ex As Exception
@@ -921,7 +922,7 @@ Public Class TreeDBClass
     ''' <param name="aDestructive">破壊的操作を行う</param>
     Public Sub SortEx(ByVal aSortExArguments As List(Of SortExArgument), Optional ByVal aDestructive As Boolean = True)
 
-        Call Me.SortExSub(aSortExArguments, True)
+        Call Me.SortExSub(aSortExArguments, aDestructive)
 
     End Sub
     ''' <summary>
@@ -1127,6 +1128,8 @@ Public Class TreeDBClass
                 Me.CreateVirtualTableView(aSortExArguments, pVirctualTableCreateElement, pOrderByElements, pTableItems)
             Else
                 pOrderByElements.Add("sortorder asc")
+                ' Without arguments only the sortorder tie clause below is built.
+                aSortExArguments = New List(Of SortExArgument)
             End If
 
             Me.CreateVirtualTableViewWhere(aItemList, pVirctualTableCreateElement, pTableItems)
@@ -1183,7 +1186,7 @@ Public Class TreeDBClass
                 sqlEscapes.Append(")")
             Next ic
             '同じ優先順位の場合にソート順で検索
-            sqlEscapes.Append(" or (")
+            sqlEscapes.Append(If(sqlEscapes.Length > 0, " or (", ""))
             ' When every key is equal, sortorder breaks the tie, matching the trailing "sortorder
             ' asc" that CreateVirtualTableView adds to ORDER BY.
             iOrderByCount = 1
@@ -1197,7 +1200,7 @@ Public Class TreeDBClass
 
                 iOrderByCount = iOrderByCount + 1
             Next
-            sqlEscapes.Append(" and T1.sortorder < T2.sortorder")
+            sqlEscapes.Append(If(aSortExArguments.Count > 0, " and ", "") & "T1.sortorder < T2.sortorder")
             sqlEscapes.Append(")")
             sqlEscapes.Append(") as 順位 from ").Append(strFromSql).Append(" as T2 ")
             ' The key is compared with the stored itemkey after quoting only, so it must be in the
@@ -1399,8 +1402,8 @@ Public Class TreeDBClass
                     Me.mSqlite.ExecuteNonQuery("update TreeData set itempath = " & bToPath & ",itemkey = " & bToKey & ",sortorder = " & pSortOrder & " where itempath = " & bFromPath & " and itemkey = " & bFromKey & ";")
                 End If
 
-                ' Each descendant row is rewritten by replacing aFromPath in its itempath with
-                ' aToPath. A row that collides with an existing target row copies its value over
+                ' Each descendant row is rewritten by replacing the leading aFromPath in its itempath
+                ' with aToPath. A row that collides with an existing target row copies its value over
                 ' and is deleted; the others go to the end of their new level.
                 pFromPath = EscapeLike(pPath & aFromPath, "{0}%")
                 Me.mSqlite.Read( _
@@ -1409,7 +1412,7 @@ Public Class TreeDBClass
                     Dim bRecordExist As Boolean
 
                     With args.Field
-                        Dim pBundlePath As String = .GetString("itempath").Replace(aFromPath, aToPath)
+                        Dim pBundlePath As String = System.Text.RegularExpressions.Regex.Replace(.GetString("itempath"), "^" & System.Text.RegularExpressions.Regex.Escape(pPath & aFromPath), pPath & aToPath)
                         bRecordExist = False
 
                         Me.mSqlite.ReadOnce( _
@@ -1500,14 +1503,14 @@ Public Class TreeDBClass
                     ' To go before the first entry, its sortorder is halved: a first entry at 1
                     ' gives 0.5, and the next move to the front gives 0.25.
                     If aIndex <= 1 Then
-                        pNewSortOrder = Me.GetSortOrder(pPath, Me.EscapeString(Me.DataKeyOfNumber(1))) / 2
+                        pNewSortOrder = Me.GetSortOrder(pPath, Me.EscapeString(EscapeKey(Me.DataKeyOfNumber(1)))) / 2
                     Else
                         ' This is the midpoint of the entries now at aIndex-1 and aIndex, e.g.
                         ' sortorders 2 and 3 give 2.5. Positions are read with the moved entry
                         ' still in place, so it lands just ahead of whatever currently occupies
                         ' aIndex.
-                        Dim pSortOrder1 As Double = Me.GetSortOrder(pPath, Me.EscapeString(Me.DataKeyOfNumber(aIndex)))
-                        Dim pSortOrder2 As Double = Me.GetSortOrder(pPath, Me.EscapeString(Me.DataKeyOfNumber(aIndex - 1)))
+                        Dim pSortOrder1 As Double = Me.GetSortOrder(pPath, Me.EscapeString(EscapeKey(Me.DataKeyOfNumber(aIndex))))
+                        Dim pSortOrder2 As Double = Me.GetSortOrder(pPath, Me.EscapeString(EscapeKey(Me.DataKeyOfNumber(aIndex - 1))))
                         pNewSortOrder = (pSortOrder1 - pSortOrder2) / 2 + pSortOrder2
                     End If
 
@@ -1632,6 +1635,8 @@ Public Class TreeDBClass
                 , Nothing)
             End Sub)
             Me.mCache.Clear()
+            ' The target handle keeps its own cache when it is another database.
+            aToTreeDB.ClearCache()
         Catch ex As Exception
             Throw New Exception("CopyThread:" & ex.Message & " FromPath:" & aFromPath & " ToPath:" & aToPath)
         End Try
@@ -1641,7 +1646,7 @@ Public Class TreeDBClass
     ''' キーのパスを返します。
     ''' </summary>
     Public Function GetPathOfKey() As String
-        Return System.Text.RegularExpressions.Regex.Replace(Me.mCurrentPath, "^\\root\\", "\\")
+        Return System.Text.RegularExpressions.Regex.Replace(Me.mCurrentPath, "^\\root\\", "\")
     End Function
     Public Delegate Sub DelegateVisit(ByVal vObj As TreeDBClass)
     Public Sub Accept(ByVal pDelegateVisit As DelegateVisit)
@@ -2080,11 +2085,11 @@ Public Class TreeDBClass
             If 0 < Me.mCacheDataMaxCount Then
                 Me.mCacheDataOrder.Clear()
                 Me.mCacheData.Clear()
-
-                Me.mCacheIndex.Clear()
-                Me.mCacheCount.Clear()
-                Me.mCacheDataCount.Clear()
             End If
+            ' Positions and counts are kept whatever the data limit, so they are always cleared.
+            Me.mCacheIndex.Clear()
+            Me.mCacheCount.Clear()
+            Me.mCacheDataCount.Clear()
         End Sub
 
         ''' <summary>
