@@ -45,6 +45,9 @@ Public Class DataClassTests
         Next
         aData.SortExNatural("0", DataClass.eSortOrder.Ascending, DataClass.eValueType.StringX)
         Assert.Equal({"a1", "a2", "a10", "b1"}, aData.Key.Select(Function(aKey) aData(aKey).DataValue("0")).ToArray())
+        ' A zero-padded number equal to a shorter one: the letters after it decide, either way round.
+        Assert.True(NaturalSortOrder.Compare("a001y", "a1x") > 0)
+        Assert.True(NaturalSortOrder.Compare("a1x", "a001y") < 0)
         Dim aReferences As New DataClass
         aReferences.AddReference(aData.Thread("1"), "C:\top")
         Assert.Equal("a10", aReferences.DataReference("C:\top").DataValue("0"))

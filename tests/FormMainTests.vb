@@ -70,4 +70,33 @@ Public Class FormMainTests
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", aOldConfig)
         End Try
     End Sub
+
+    <Fact>
+    Sub Controls_SavedAndLoadedAgain_KeepTheirItemsChecksAndRows()
+        Using aForm As New Form
+            Dim aChecked As New CheckedListBox With {.Name = "chkList"}
+            Dim aGrid As New DataGridView With {.Name = "grid", .AllowUserToAddRows = False}
+            Dim aList As New ListView With {.Name = "livList"}
+            aForm.Controls.AddRange({aChecked, aGrid, aList, New ListBox With {.Name = "lstList"}})
+            aForm.Show()
+            aChecked.Items.AddRange({"a", "b"})
+            aChecked.SetItemChecked(1, True)
+            aGrid.Columns.Add("c", "c")
+            aGrid.Rows.Add("r1")
+            aGrid.Rows.Add("r2")
+            aList.Items.Add("i1").SubItems.Add("s1")
+            aList.Items.Add("i2").SubItems.Add("s2")
+            Dim aData As New DataClass
+            Dim aCtrlSaveLoad As New CtrlSaveLoadClass(aForm)
+            aCtrlSaveLoad.Save(aData, "g")
+            aCtrlSaveLoad.Load(aData, "g")
+            Assert.Equal({"a", "b"}, aChecked.Items.Cast(Of String).ToArray())
+            Assert.True(aChecked.GetItemChecked(1))
+            Assert.Equal({"r1", "r2"}, aGrid.Rows.Cast(Of DataGridViewRow).Select(Function(aRow) CStr(aRow.Cells(0).Value)).ToArray())
+            Assert.Equal({"i1 s1", "i2 s2"}, aList.Items.Cast(Of ListViewItem).Select(Function(aItem) String.Join(" ", aItem.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(aSub) aSub.Text))).ToArray())
+            Dim aSource As String = Path.Combine(NewTempFolder(), "init.vb")
+            aCtrlSaveLoad.CreateInitializeSource(aForm.Controls, aSource, "g")
+            Assert.Contains(vbTab & "lstList.Items.Clear", File.ReadAllText(aSource))
+        End Using
+    End Sub
 End Class

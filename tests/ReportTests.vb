@@ -151,4 +151,16 @@ Public Class ReportTests
         Assert.Contains("SettingA", aHtml)
         Assert.DoesNotContain("ScheduleOne", aHtml)
     End Sub
+
+    <Fact>
+    Sub TemplateEngine_SkippedLoopsAndBlocks_LeaveNoPathOrAttributeBehind()
+        Dim aParse As New ParseOfHtmlTemplateClass(New StringTokenizerOfHtmlTemplateClass(
+            "<ht@block name=""B"">b</ht@block><ht@hashdata k=""v""/><ht@loop each=""\A"">[{-#PATH_CURRENT-}]" &
+            "<ht@loop condition=""yes"">x</ht@loop><ht@loop each=""\none"">n</ht@loop>({-#PATH_CURRENT-})</ht@loop>"))
+        aParse.Data.CreateThread("A").CreateThread("")
+        Dim aHtml As String = aParse.Entry()
+        Assert.Contains("[\A\1](\A\1)", aHtml)
+        Assert.DoesNotContain("x", aHtml)
+        Assert.Equal({"k"}, aParse.HashData.Key.ToArray())
+    End Sub
 End Class

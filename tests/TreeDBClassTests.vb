@@ -85,4 +85,9 @@ Public Class TreeDBClassTests
         Assert.Equal(1, aOther.Count)
         Assert.Equal("v", aOther.ThreadOfPath("\C\x\A\").DataValue("k"))
     End Sub
+
+    <Fact>
+    Sub SqlModule_NumberInAnotherAcceptedForm_BecomesAPlainLiteral()
+        Assert.Equal("31", New SqlModuleSQLite().EscapeNumeric("&H1F"))
+    End Sub
 End Class

@@ -442,7 +442,7 @@ Namespace BelvoRo.VB
 			With vThread
 				If .Exists(vControl.Name) Then
 					xData = .Thread(vControl.Name)
-					If xData.DataValue("Type") = "ListBox" Then
+					If xData.DataValue("Type") = "ListBox" OrElse xData.DataValue("Type") = "CheckedListBox" Then
 						If TypeOf vControl Is ListBox Then
 							' A bound list cannot have its Items changed, so DataSource is dropped
 							' before clearing.
@@ -654,7 +654,9 @@ Namespace BelvoRo.VB
 					xSubData.AddData(xItem.Text, "Text")
 					xSubData.AddData(xItem.Checked, "Checked")
 					For Each xSubItem As ListViewItem.ListViewSubItem In xItem.SubItems
-						xData.Thread("ListViewItem").Thread(xItem.Name).CreateThread("SubItem").AddData(xSubItem.Text, xSubItem.Name)
+						' An unnamed item or sub-item gets a generated key. The first sub-item, the
+						' item's own text, takes the item's key, which load skips.
+						xSubData.CreateThread("SubItem").AddData(xSubItem.Text, If(xSubItem Is xItem.SubItems(0), xSubData.Name, xSubItem.Name))
 					Next
 				Next
 			End With
@@ -688,9 +690,9 @@ Namespace BelvoRo.VB
 				xData = .CreateThread(vControl.Name).CreateThread("List")
 				xData.Clear()
 
-				' Stops one short of RowCount, skipping the final row, which is the uncommitted
-				' new-row line a grid shows when users may add rows.
-				For xRow As Integer = 0 To CType(vControl, DataGridView).RowCount - 2
+				' When users may add rows, stops one short of RowCount, skipping the final row, which
+				' is the uncommitted new-row line.
+				For xRow As Integer = 0 To CType(vControl, DataGridView).RowCount - If(CType(vControl, DataGridView).AllowUserToAddRows, 2, 1)
 					Dim xDataRow As DataClass = xData.CreateThread(xRow)
 
 					For xColumn As Integer = 0 To CType(vControl, DataGridView).ColumnCount - 1
@@ -855,7 +857,7 @@ Namespace BelvoRo.VB
 						xFileStream.Data.Add(vbTab & xControlName & ".Text = """"")
 					End If
 					If Regex.Match(.Thread(xControlName).DataValue("Type"), "System.Windows.Forms.ListBox").Success Then
-						xFileStream.Data.Add(vbTab & xControlName & ".Clear")
+						xFileStream.Data.Add(vbTab & xControlName & ".Items.Clear")
 					End If
 					If Regex.Match(.Thread(xControlName).DataValue("Type"), "System.Windows.Forms.CheckBox").Success Then
 						xFileStream.Data.Add(vbTab & xControlName & ".Checked = False")

@@ -25,8 +25,8 @@ Namespace BelvoRo.VB
             End Get
             Set(ByVal value As ArrayList)
                 ' The old list is cleared before it is replaced, so any outside reference to the
-                ' previous list sees it emptied.
-                If (mData IsNot Nothing) Then
+                ' previous list sees it emptied. The same list given again is kept.
+                If (mData IsNot Nothing) AndAlso mData IsNot value Then
                     mData.Clear()
                 End If
                 mData = value
@@ -150,12 +150,15 @@ Namespace BelvoRo.VB
             ' Leading and trailing spaces in fields are kept.
             TextFieldParser.TrimWhiteSpace = False
 
-            While Not TextFieldParser.EndOfData()
-                ' Each record is stored as a String() array rather than a String.
-                Dim TextFieldArray() As String = TextFieldParser.ReadFields()
-                mData.Add(TextFieldArray)
-            End While
-            TextFieldParser.Close()
+            Try
+                While Not TextFieldParser.EndOfData()
+                    ' Each record is stored as a String() array rather than a String.
+                    Dim TextFieldArray() As String = TextFieldParser.ReadFields()
+                    mData.Add(TextFieldArray)
+                End While
+            Finally
+                TextFieldParser.Close()
+            End Try
         End Sub
 
         ''' <summary>

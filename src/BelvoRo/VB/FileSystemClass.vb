@@ -236,6 +236,10 @@ Public Class FileSystemClass
                                 ' Recursion only happens when SearchSubFolder is set; without it,
                                 ' folders are reported (if Folder is set) but never entered.
                                 GetFilesWithEvents(IO.Path.Combine(vFolder, wFindFileData.fileName), vFile)
+                                ' A cancel inside the subfolder ends this level too.
+                                If mCancelGetFilesWithEvents Then
+                                    Exit Sub
+                                End If
                             End If
                         End If
                     ElseIf Not mWithOutFile Then

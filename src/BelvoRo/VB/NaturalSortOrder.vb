@@ -250,7 +250,6 @@ Public Class NaturalSortOrder
             b = reMinusSign.Replace(b, "")
         End If
 
-        Dim minLen As Integer = Math.Min(a.Length, b.Length)
         Dim aCurrLen As Integer = 1
         Dim bCurrLen As Integer = 1
         Dim i As Integer = 0
@@ -258,7 +257,7 @@ Public Class NaturalSortOrder
 
         ' i and j move independently because equal numbers can have different lengths. For
         ' example, "a01" against "a1" advances i by 2 and j by 1.
-        While i < minLen AndAlso j < b.Length
+        While i < a.Length AndAlso j < b.Length
             aCurrLen = 1
             bCurrLen = 1
 

@@ -162,6 +162,7 @@ Public Class ParseOfHtmlTemplateClass
             ' name keeps that first index. The index is the end of the opening tag, where a
             ' refblock jump resumes.
             If mAttribute.Exists("name") AndAlso Not mBlockStartIndex.ContainsKey(mAttribute.DataValue("name")) Then mBlockStartIndex.Add(mAttribute.DataValue("name"), mToken.EndPoint)
+            mAttribute.Clear()
             ' Outside a refblock call the body is skipped so a definition renders nothing; the
             ' skip stops on the end tag, which the caller's MoveNext then passes over.
             If mStRefBlockEndIndex.Count = 0 Then
@@ -197,6 +198,7 @@ Public Class ParseOfHtmlTemplateClass
                 lStackData.count = 1
                 mStLoopStack.Push(lStackData)
             End If
+            mAttribute.Clear()
         ElseIf Match(StringTokenizerOfHtmlTemplateClass.TokenDef.eLOOP_START_TOP) = True Then
             If mStLoopStack.Count > 0 Then
                 ' A matching startIndex means the loop is being re-entered after its end tag; only
@@ -227,8 +229,12 @@ Public Class ParseOfHtmlTemplateClass
                     ' items, pass 1 gives "3", pass 3 gives "1" and pass 4 gives "0", which
                     ' EventCon treats as false.
                     CType(mStLoopStack.Peek, LoopStackData).condition = mData.ThreadOfPath(mAttribute.DataValue("each")).Count + 1 - l
+                    ' Every pass pushes one path, the last pass an empty one, which LOOP_END or the
+                    ' skip below pops.
                     If mData.ThreadOfPath(mAttribute.DataValue("each")).Count >= l Then
                         mStLoopPath.Push(FileSystemClass.DelYen(mData.ThreadOfPath(mAttribute.DataValue("each")).ThreadOfNumber(l).GetPathOfKey("")))
+                    Else
+                        mStLoopPath.Push("")
                     End If
                 Else
                     CType(mStLoopStack.Peek, LoopStackData).condition = CStr(0)
@@ -257,9 +263,10 @@ Public Class ParseOfHtmlTemplateClass
                         If blockStack.Count > 0 Then
                             blockStack.Pop()
                         Else
-                            ' The loop's own entry is dropped here because the LOOP_END branch
-                            ' will not see this end tag.
+                            ' The loop's own entry and this pass's path are dropped here because
+                            ' the LOOP_END branch will not see this end tag.
                             mStLoopStack.Pop()
+                            mStLoopPath.Pop()
                             Exit While
                         End If
                     End If
@@ -291,8 +298,7 @@ Public Class ParseOfHtmlTemplateClass
             mAttribute.Clear()
             EventCon(str)
 
-            ' Anything but "True", including the empty pop of an unparsable condition, skips to
-            ' the matching end tag; nested IF starts are counted.
+            ' Anything but "True" skips to the matching end tag; nested IF starts are counted.
             If ConditionPop() <> "True" Then
                 Dim blockStack As Stack = New Stack
                 While Match(StringTokenizerOfHtmlTemplateClass.TokenDef.eEOF) = False
@@ -461,12 +467,14 @@ Public Class ParseOfHtmlTemplateClass
                         op = .Item(2).Value
                         lRightString = .Item(3).Value
                     Else
+                        ConditionPush("False")
                         Return False
                     End If
                 End With
             Else
-                ' Callers ignore the return value and read ConditionPop; these returns push
-                ' nothing, so the pop yields "".
+                ' Callers ignore the return value and read ConditionPop, so a condition that is
+                ' neither a number nor a comparison pushes False too.
+                ConditionPush("False")
                 Return False
             End If
             If Compare(op, lLeftString, lRightString) Then

@@ -11,9 +11,10 @@ Public Class SqlModuleSQLite
 	''' <param name="aValue">数値</param>
 	''' <returns>数値:数字のみなら変換を行わない。また"null"（小文字、大文字は区別しない）の場合は、小文字のNullとする。数字でない場合は値をNullとする</returns>
 	Public Overrides Function EscapeNumeric(ByVal aValue As String) As String
-		' Anything IsNumeric rejects, including Nothing and "", becomes the literal null.
+		' Anything IsNumeric rejects, including Nothing and "", becomes the literal null. What it
+		' accepts, "1,000" or "&H1F" among them, is written as a plain number: 1000, 31.
 		If IsNumeric(aValue) Then
-			Return aValue
+			Return CDec(aValue).ToString(Globalization.CultureInfo.InvariantCulture)
 		End If
 		Return "null"
 	End Function
@@ -40,7 +41,7 @@ Public Class SqlModuleSQLite
 		Dim ec As String
 		' The backslash is doubled first so the escapes added after it are not doubled again, e.g.
 		' 50%_a gives '50\%\_a' escape '\'.
-		ec = aValue.Replace("\", "\\").Replace("'", "''").Replace("%", "\%").Replace("_", "\_")
+		ec = If(aValue, "").Replace("\", "\\").Replace("'", "''").Replace("%", "\%").Replace("_", "\_")
 		If aLikeFormat <> "" Then
 			' Formatting runs after escaping, so wildcards written in the format stay active:
 			' "{0}%" gives a prefix match.

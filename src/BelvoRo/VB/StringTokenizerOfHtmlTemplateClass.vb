@@ -145,8 +145,8 @@ Namespace BelvoRo.VB
                         mLineCount = mLineCount + 1
                         mColumnCount = 0
                     End If
-                    If (vChar = vbLf And mPreviousChar <> vbCr) Then
-                        mLineCount = mLineCount + 1
+                    If vChar = vbLf Then
+                        If mPreviousChar <> vbCr Then mLineCount = mLineCount + 1
                         mColumnCount = 0
                     End If
                     mPreviousChar = CChar(vChar)
