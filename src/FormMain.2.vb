@@ -154,7 +154,7 @@ Partial Public Class FormMain
                         wkTree = .Thread("HomeType")
                         With wkParse.Data
                             .AddData(wkTree.Thread("chkCommonCopyAllUser").DataValue("Checked"), "chkCommonCopyAllUser")
-                            .AddData(wkTree.Thread("chkCommonCopyAllUser").DataValue("Checked"), "chkCommonStopAfterProcessing")
+                            .AddData(wkTree.Thread("chkCommonStopAfterProcessing").DataValue("Checked"), "chkCommonStopAfterProcessing")
                             .AddData(wkTree.Thread("chkCommonTimerStart").DataValue("Checked"), "chkCommonTimerStart")
                             .AddData(wkTree.Thread("chkCommonMinimized").DataValue("Checked"), "chkCommonMinimized")
                             If wkTree.Exists("chkDoNotOutputEventLog") Then

@@ -53,12 +53,12 @@ Partial Public Class FormMain
             aTemplate.AddData(.Thread("chkCommonNotListClearBeforeSearch").DataValue("Checked"), "chkCommonNotListClearBeforeSearch")
             aTemplate.AddData(.Thread("chkCommonIconDisable").DataValue("Checked"), "chkCommonIconDisable")
             aTemplate.AddData(.Thread("chkCommonWriteLog").DataValue("Checked"), "chkCommonWriteLog")
-            aTemplate.AddData(.Thread("cboCommonLogMaxLine").DataValue("Text"), "cboCommonLogMaxLine")
             ' txtCommonLogFile acts as the marker for the whole log group. When it exists, the
             ' other log values read below are taken to exist as well and are read with no
             ' check of their own. When it is absent, the log keys are still added, each
             ' holding an empty string, so the template always carries them.
             If .Exists("txtCommonLogFile") = True Then
+                aTemplate.AddData(.Thread("cboCommonLogMaxLine").DataValue("Text"), "cboCommonLogMaxLine")
                 aTemplate.AddData(.Thread("cboCommonLogAppendType").DataValue("Text"), "cboCommonLogAppendType")
                 aTemplate.AddData(.Thread("txtCommonLogCyclicMax").DataValue("Text"), "txtCommonLogCyclicMax")
                 aTemplate.AddData(.Thread("rdoCommonLogCyclic").DataValue("Checked"), "rdoCommonLogCyclic")

@@ -59,9 +59,8 @@ Partial Public Class FormMain
                                 If GetDetailSet(vDataName).Thread("optScheduleSetting").Thread("0").DataValue("Value") = "True" Then
                                     .AddData("一定間隔", "ScheduleType")
                                     ' The parts are joined as typed, with no padding. Hour "1",
-                                    ' minute "30" and second "0" give "1: 30:0", with a space
-                                    ' after the first colon only.
-                                    .AddData(GetDetailSet(vDataName).Thread("txtScheduleIntervalHour").DataValue("Text") & ": " & GetDetailSet(vDataName).Thread("txtScheduleIntervalMinute").DataValue("Text") & ":" & GetDetailSet(vDataName).Thread("txtScheduleIntervalSecond").DataValue("Text"), "ScheduleTime")
+                                    ' minute "30" and second "0" give "1:30:0".
+                                    .AddData(GetDetailSet(vDataName).Thread("txtScheduleIntervalHour").DataValue("Text") & ":" & GetDetailSet(vDataName).Thread("txtScheduleIntervalMinute").DataValue("Text") & ":" & GetDetailSet(vDataName).Thread("txtScheduleIntervalSecond").DataValue("Text"), "ScheduleTime")
                                     With .CreateThread("ScheduleIntervalNoExecList")
                                         vSubNum = 1
                                         ' An empty list still creates the

@@ -136,9 +136,12 @@ Partial Public Class FormMain
 #Region "書き込み"
     Private Sub btnWriteReport_Click(sender As Object, e As EventArgs) Handles btnWriteReport.Click
         ' The report runs off the UI thread so the window stays responsive. Dialogs are marshalled
-        ' back through Invoke.
+        ' back through Invoke. The button stays disabled until the run ends, so no second run
+        ' starts beside it.
+        btnWriteReport.Enabled = False
         Task.Run(Sub()
                      WriteReportMain()
+                     Me.Invoke(Sub() btnWriteReport.Enabled = True)
                  End Sub)
     End Sub
 
@@ -197,7 +200,8 @@ Partial Public Class FormMain
         ' WriteReportMain on the worker thread have a target.
         Dim h As IntPtr = frm.Handle  ' ハンドルを作っておく（Task.Run内のInvokeが必要なため）
         frm.txtIniFilePath.Text = inputPath
-        frm.txtOutputFilePath.Text = outputPath
+        ' A bare file name is made full, so the output folder check finds its folder.
+        frm.txtOutputFilePath.Text = Path.GetFullPath(outputPath)
         ' The command-line flag is copied into the same check box the window uses, so
         ' WriteReportMain reads one source in both modes.
         frm.chkFolder.Checked = noFolder
@@ -219,7 +223,8 @@ Partial Public Class FormMain
         End While
 
         ' 成否判定: 出力ファイルの存在・サイズ
-        Dim ok As Boolean = File.Exists(outputPath) AndAlso New FileInfo(outputPath).Length > 0
+        ' The status line tells this run's success apart from a file left by an earlier run.
+        Dim ok As Boolean = frm.lblStatus.Text = frm.txtOutputFilePath.Text & "に出力しました。" AndAlso File.Exists(outputPath) AndAlso New FileInfo(outputPath).Length > 0
         Try
             frm.Dispose()
         Catch
@@ -306,20 +311,24 @@ Partial Public Class FormMain
                     mA2ScheduleSetting = New TreeDBClass(IO.Path.Combine(a2ParentFolderPath, "eDocArrangement2Schedule.db"), 10000)
                 End If
 
-                mA2Setting = New TreeDBClass(iniFilePath, 10000)
-                writeHtmlA2()
+                ' Both connections are closed even when opening the input fails; mA2Setting is
+                ' Nothing then on a first run.
+                Try
+                    mA2Setting = New TreeDBClass(iniFilePath, 10000)
+                    writeHtmlA2()
+                Finally
+                    If mA2ScheduleSetting IsNot Nothing Then
+                        mA2ScheduleSetting.Disconnect()
+                    End If
 
-                If mA2ScheduleSetting IsNot Nothing Then
-                    mA2ScheduleSetting.Disconnect()
-                End If
-
-                mA2Setting.Disconnect()
+                    mA2Setting?.Disconnect()
+                End Try
             End If
         Catch ex As Exception
             Me.Invoke(Sub()
                           MessageBoxEx.Show(Me, ex.Message, "DocumentToolOfeDocArrangement", ex)
+                          Me.lblStatus.Text = ""
                       End Sub)
-            Me.lblStatus.Text = ""
         End Try
     End Sub
 #End Region

@@ -36,9 +36,15 @@ Public Class ReportTests
     Sub Ver1Ini_OnTheCommandLine_WritesEverySettingAndStep()
         Dim aFolder As String = NewTempFolder()
         Dim aOutput As String = Path.Combine(aFolder, "out.html")
-        Dim aResult = RunCli(NewIni(aFolder), aOutput, "/nofolder")
+        Dim aIni As String = NewIni(aFolder)
+        Dim aResult = RunCli(aIni, aOutput, "/nofolder")
         Assert.True(aResult.Item1 = 0, aResult.Item2)
         Dim aHtml As String = File.ReadAllText(aOutput)
+        ' Without /nofolder nothing is written, and the file of the run above is no success.
+        Assert.Equal(1, RunCli(aIni, aOutput).Item1)
+        Environment.CurrentDirectory = aFolder
+        Assert.Equal(0, RunCli(aIni, "bare.html", "/nofolder").Item1)
+        Assert.True(File.Exists(Path.Combine(aFolder, "bare.html")))
         For Each aText As String In {"ACME", "SettingOne", "指定時刻", "09:15", "/in/box", "SetName()", "run.sh", "a=1", "SettingTwo", "監視しない", "Other()"}
             Assert.Contains(aText, aHtml)
         Next
@@ -64,7 +70,9 @@ Public Class ReportTests
             aForm.txtTopFolderPath.Text = aTop
             aForm.chkFolder.Checked = False
             aForm.btnWriteReport.PerformClick()
-            Assert.True(WaitFor(Function() aForm.lblStatus.Text = aOutput & "に出力しました。"))
+            ' A second click cannot start a run while this one goes on.
+            Assert.False(aForm.btnWriteReport.Enabled)
+            Assert.True(WaitFor(Function() aForm.lblStatus.Text = aOutput & "に出力しました。" AndAlso aForm.btnWriteReport.Enabled))
         End Using
         Dim aHtml As String = File.ReadAllText(aOutput)
         Dim aPositions As Integer() = {aTop, "Dir2", "doc.txt", "SubDir", "deep.pdf", "Dir10", "file9.txt", "file10.txt"}.Select(Function(aName) aHtml.IndexOf("<b>" & aName & "</b>")).ToArray()
@@ -92,7 +100,7 @@ Public Class ReportTests
                 aForm.txtOutputFilePath.Text = aCase(1)
                 MessageBoxEx.LastMessage = Nothing
                 aForm.btnWriteReport.PerformClick()
-                Assert.True(WaitFor(Function() MessageBoxEx.LastMessage = aCase(2)))
+                Assert.True(WaitFor(Function() MessageBoxEx.LastMessage = aCase(2) AndAlso aForm.btnWriteReport.Enabled))
             Next
         End Using
         Assert.Empty(Directory.GetFiles(aFolder, "*.html", SearchOption.AllDirectories))
@@ -130,14 +138,14 @@ Public Class ReportTests
                                         "rdoScheduleInterval\Checked=False", "lstTime\List\1=07:45", "chkOpenCheck\Checked=False", "chkSizeCheck\Checked=False"}
             Fill(aSchedule, "\Home\C1\ScheduleType\" & aControl)
         Next
-        Fill(aSchedule, "\Home\HomeType\chkCommonCopyAllUser\Checked=False", "\Home\HomeType\chkCommonTimerStart\Checked=False", "\Home\HomeType\chkCommonMinimized\Checked=False")
+        Fill(aSchedule, "\Home\HomeType\chkCommonCopyAllUser\Checked=False", "\Home\HomeType\chkCommonStopAfterProcessing\Checked=True", "\Home\HomeType\chkCommonTimerStart\Checked=False", "\Home\HomeType\chkCommonMinimized\Checked=False")
         aSchedule.Disconnect()
 
         Dim aOutput As String = Path.Combine(aFolder, "out.html")
         Dim aResult = RunCli(aInput, aOutput, "/nofolder")
         Assert.True(aResult.Item1 = 0, aResult.Item2)
         Dim aHtml As String = File.ReadAllText(aOutput)
-        For Each aText As String In {"ScheduleOne", "07:45", "MailOne", "smtp.test", "SharedValue", "FolderA", "SettingA", "Sorts", "LoopOne", "Count", "CommentTwo", "InnerNote"}
+        For Each aText As String In {"ScheduleOne", "07:45", "chkCommonStopAfterProcessing<td>True", "MailOne", "smtp.test", "SharedValue", "FolderA", "SettingA", "Sorts", "LoopOne", "Count", "CommentTwo", "InnerNote"}
             Assert.Contains(aText, aHtml)
         Next
         ' In the trees the setting stands inside its folder's table and the comment inside the loop's.
