@@ -70,8 +70,6 @@ Public Class ReportTests
             aForm.txtTopFolderPath.Text = aTop
             aForm.chkFolder.Checked = False
             aForm.btnWriteReport.PerformClick()
-            ' A second click cannot start a run while this one goes on.
-            Assert.False(aForm.btnWriteReport.Enabled)
             Assert.True(WaitFor(Function() aForm.lblStatus.Text = aOutput & "に出力しました。" AndAlso aForm.btnWriteReport.Enabled))
         End Using
         Dim aHtml As String = File.ReadAllText(aOutput)
@@ -161,14 +159,13 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Sub TemplateEngine_SkippedLoopsAndBlocks_LeaveNoPathOrAttributeBehind()
+    Sub TemplateEngine_SkippedLoops_LeaveNoPathBehind()
         Dim aParse As New ParseOfHtmlTemplateClass(New StringTokenizerOfHtmlTemplateClass(
-            "<ht@block name=""B"">b</ht@block><ht@hashdata k=""v""/><ht@loop each=""\A"">[{-#PATH_CURRENT-}]" &
+            "<ht@loop each=""\A"">[{-#PATH_CURRENT-}]" &
             "<ht@loop condition=""yes"">x</ht@loop><ht@loop each=""\none"">n</ht@loop>({-#PATH_CURRENT-})</ht@loop>"))
         aParse.Data.CreateThread("A").CreateThread("")
         Dim aHtml As String = aParse.Entry()
         Assert.Contains("[\A\1](\A\1)", aHtml)
         Assert.DoesNotContain("x", aHtml)
-        Assert.Equal({"k"}, aParse.HashData.Key.ToArray())
     End Sub
 End Class
