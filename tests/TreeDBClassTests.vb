@@ -49,6 +49,10 @@ Public Class TreeDBClassTests
         Assert.Throws(Of ArgumentException)(Function() aA.Thread("C"))
         aA.CreateThread("C")
         Assert.True(aA.Exists("C"))
+        aA.AddData("v", "x\y")
+        Assert.True(aA.Exists("x\y"))
+        aA.RemoveDataOfPath("\x\\y\")
+        Assert.False(aA.Exists("x\y"))
 
         Dim aNoData As TreeDBClass = New TreeDBClass(aFile, 0).Thread("A")
         Assert.Equal(3, aNoData.Count)

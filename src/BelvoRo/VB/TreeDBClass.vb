@@ -750,7 +750,7 @@ Public Class TreeDBClass
                 pPath = EscapeLike(pBeforePath & pKeys(0) & pKeys(1) & "\", "{0}%")
                 Me.mSqlite.ExecuteNonQuery("delete from TreeData where itempath like " & pPath)
             End Sub)
-            Me.mCache.RemoveData(pBeforePath & pKeys(0), pKeys(1))
+            Me.mCache.RemoveData(pBeforePath & pKeys(0), Me.UnEscapeKey(pKeys(1)))
         Catch ex As Exception
             Throw New Exception("RemoveDataOfPath:" & ex.Message & " CurrentPath:" & Me.mCurrentPath)
         End Try
