@@ -67,8 +67,8 @@ Partial Public Class FormMain
                 lData.DataReference(lFullPath).AddData(lRelativePath, "RelativePath")
             Else
                 'ファイル名
-                With lData.DataReference(System.IO.Path.GetDirectoryName(lFullPath)).CreateThread("List").CreateThread("")
-                    .AddData(System.IO.Path.GetFileName(lDifference), "Name")
+                With lData.DataReference(Path.GetDirectoryName(lFullPath)).CreateThread("List").CreateThread("")
+                    .AddData(Path.GetFileName(lDifference), "Name")
                     .AddData("File", "Type")
                     .AddData(lFullPath, "FullPath")
                     .AddData(lRelativePath, "RelativePath")
@@ -133,7 +133,7 @@ Partial Public Class FormMain
             ' Directory.Exists check.
             Dim lFileNames() As String = CType(e.Data.GetData(DataFormats.FileDrop, False), String())
             If lFileNames.Length >= 1 Then
-                txtTopFolderPath.Text = IO.Path.GetFullPath(lFileNames(0))
+                txtTopFolderPath.Text = Path.GetFullPath(lFileNames(0))
             End If
         Catch ex As Exception
             Invoke(Sub()

@@ -14,7 +14,7 @@ Partial Public Class FormMain
         Try
             ' The encoding is set before ReadToEnd so that the template is read as UTF-8, the same
             ' encoding used to write the report.
-            Dim vHtml As New BelvoRo.VB.FileStreamClass With {.Encoding = System.Text.Encoding.GetEncoding("utf-8")}
+            Dim vHtml As New FileStreamClass With {.Encoding = System.Text.Encoding.GetEncoding("utf-8")}
             vHtml.ReadToEnd(CommonLibClass.GetAppPath() & "\Template.html")
             Dim vNum As Integer
             Dim vSubNum As Integer
@@ -23,9 +23,9 @@ Partial Public Class FormMain
             ' removed so it does not reach the report.
             Dim vHtmlStr As String = vHtml.Data(0).ToString.Replace("<!--HTML Template-->", "")
 
-            Dim vTokenizer As New BelvoRo.VB.StringTokenizerOfHtmlTemplateClass(vHtmlStr)
+            Dim vTokenizer As New StringTokenizerOfHtmlTemplateClass(vHtmlStr)
             ' The parser's Data tree is what the template is rendered from in vParse.Entry below.
-            Dim vParse As New BelvoRo.VB.ParseOfHtmlTemplateClass(vTokenizer)
+            Dim vParse As New ParseOfHtmlTemplateClass(vTokenizer)
             With vParse.Data
                 .AddData(Format(Today, "yyyy/MM/dd"), "WriteDate")
 
@@ -100,8 +100,8 @@ Partial Public Class FormMain
                                 .AddData("監視しない", "ScheduleType")
                                 ' Even when nothing is watched, the list still gets one row
                                 ' holding "-". This way the template's folder list is never empty.
-                                Dim vSearchFolderList As BelvoRo.VB.DataClass = .CreateThread("SearchFolderList")
-                                Dim vSearchFolder As BelvoRo.VB.DataClass = vSearchFolderList.CreateThread(CStr(1))
+                                Dim vSearchFolderList As DataClass = .CreateThread("SearchFolderList")
+                                Dim vSearchFolder As DataClass = vSearchFolderList.CreateThread(CStr(1))
                                 vSearchFolder.AddData("-", "SearchFolder")
                             End If
                             If GetDetailSet(vDataName).Thread("chkProcBeforeSort").DataValue("Value") <> "0" Then
@@ -297,7 +297,7 @@ Partial Public Class FormMain
                                                 .AddData(GetDetailSet(stKey, stProcessKey).Thread("chkAreaRects").DataValue("Value"), "chkAreaRects")
                                                 ' AreaRectList is created even when lstAreaRects is
                                                 ' empty, so the template always finds the thread.
-                                                Dim vAreaRectList As BelvoRo.VB.DataClass = .CreateThread("AreaRectList")
+                                                Dim vAreaRectList As DataClass = .CreateThread("AreaRectList")
                                                 vAreaNum = 1
                                                 For Each stAreaKey As String In GetDetailSet(stKey, stProcessKey).Thread("lstAreaRects").Thread("List").Key
                                                     With vAreaRectList.CreateThread(vAreaNum)

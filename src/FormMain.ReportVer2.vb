@@ -15,7 +15,7 @@ Partial Public Class FormMain
             'A2パラメーターHtml作成
 
             'Templateファイル取り込み
-            Dim wkFile As FileStreamClass = New FileStreamClass With {.Encoding = System.Text.Encoding.GetEncoding("utf-8")}
+            Dim wkFile As FileStreamClass = New FileStreamClass With {.Encoding = Encoding.GetEncoding("utf-8")}
             wkFile.ReadToEnd(CommonLibClass.GetAppPath & "\Template2.html")
             ' The marker comment is removed before tokenizing, so it never reaches the rendered
             ' report.
@@ -269,7 +269,7 @@ Partial Public Class FormMain
 
             wkTemplate = Nothing
             '出力ファイルにコピーする
-            Using a2Writer As StreamWriter = New IO.StreamWriter(txtOutputFilePath.Text, False, System.Text.Encoding.GetEncoding("utf-8"))
+            Using a2Writer As StreamWriter = New StreamWriter(txtOutputFilePath.Text, False, Encoding.GetEncoding("utf-8"))
                 ' The Using block closes the file even when rendering throws.
                 wkParse.Entry(a2Writer)
             End Using

@@ -8,7 +8,7 @@ Partial Public Class FormMain
     ''' and the name second. The name always repeats the settings key it was read from. Text boxes
     ''' and combo boxes are read through "Text" and check boxes through "Checked".
     ''' </summary>
-    Private Sub SearchFileProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub SearchFileProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("txtSearchFileFolder").DataValue("Text"), "txtSearchFileFolder")
@@ -25,7 +25,7 @@ Partial Public Class FormMain
                 For Each I As String In .Keys
                     ' Each row of the list view becomes its own child under "List", with an empty
                     ' name, in the order that .Keys yields.
-                    Dim ListItem As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass = aTemplate.CreateThread("List").CreateThread("")
+                    Dim ListItem As DataClass = aTemplate.CreateThread("List").CreateThread("")
                     ' The row text is not under a fixed key. It is the SubItem value stored under
                     ' the row's own key I, so the key doubles as the name of its first column.
                     ListItem.AddData(.Thread(I).Thread("SubItem").DataValue(I), "Text")
@@ -41,7 +41,7 @@ Partial Public Class FormMain
     ''' <summary>
     ''' Describes a process search step. Besides the five settings, it adds one derived phrase.
     ''' </summary>
-    Private Sub SearchProcessProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub SearchProcessProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboProsessModuleCompareMode").DataValue("Text"), "cboProsessModuleCompareMode")
@@ -67,7 +67,7 @@ Partial Public Class FormMain
     ''' Describes a loop over found processes. The error-handling settings are always copied, and
     ''' the Until value only when it was saved.
     ''' </summary>
-    Private Sub LoopProcessProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub LoopProcessProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboLoopProcessProcessSearchReference").DataValue("Text"), "cboLoopProcessProcessSearchReference")
@@ -86,7 +86,7 @@ Partial Public Class FormMain
     ''' Describes an archive step. The fixed settings come first and are followed by the list of
     ''' target rows.
     ''' </summary>
-    Private Sub ArchiveProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub ArchiveProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("txtArchiveTargetFile").DataValue("Text"), "txtArchiveTargetFile")
@@ -103,7 +103,7 @@ Partial Public Class FormMain
             ' again stored under the row's own key.
             With .ThreadOfPath("\livArchiveTarget\ListViewItem\")
                 For Each I As String In .Keys
-                    Dim ListItem As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass = aTemplate.CreateThread("List").CreateThread("")
+                    Dim ListItem As DataClass = aTemplate.CreateThread("List").CreateThread("")
                     ListItem.AddData(.Thread(I).Thread("SubItem").DataValue(I), "Text")
                     ListItem.AddData(.Thread(I).Thread("SubItem").DataValue("File"), "File")
                     ListItem.AddData(.Thread(I).Thread("SubItem").DataValue("UnderFolder"), "UnderFolder")
@@ -121,7 +121,7 @@ Partial Public Class FormMain
     ''' Describes an annotation-reading step. The scalar settings are grouped as target, sign
     ''' filter, split marking and annotation kinds, and are followed by the condition list.
     ''' </summary>
-    Private Sub XdwGetAnnotationProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub XdwGetAnnotationProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboXdwGetAnnotationOpenReference").DataValue("Text"), "cboXdwGetAnnotationOpenReference")
@@ -148,7 +148,7 @@ Partial Public Class FormMain
             ' SubItem keyed by the row key, followed by the Sign, Value and Operation columns.
             With .ThreadOfPath("\livXdwGetAnnotationList\ListViewItem\")
                 For Each I As String In .Keys
-                    Dim ListItem As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass = aTemplate.CreateThread("List").CreateThread("")
+                    Dim ListItem As DataClass = aTemplate.CreateThread("List").CreateThread("")
                     ' As in the other list loops, the first column's value is stored under the
                     ' row's own key.
                     ListItem.AddData(.Thread(I).Thread("SubItem").DataValue(I), "Text")
@@ -166,7 +166,7 @@ Partial Public Class FormMain
     ''' Describes a loop over annotations. It has the same shape as LoopProcessProc, plus a
     ''' direction setting.
     ''' </summary>
-    Private Sub LoopXdwAnnotationProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub LoopXdwAnnotationProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboLoopXdwAnnotationAnnotationReference").DataValue("Text"), "cboLoopXdwAnnotationAnnotationReference")
@@ -185,7 +185,7 @@ Partial Public Class FormMain
     ''' <summary>
     ''' Describes a delete-file step. Only the input file setting is copied.
     ''' </summary>
-    Private Sub DeleteFileProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub DeleteFileProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("txtDeleteFileInputFile").DataValue("Text"), "txtDeleteFileInputFile")
@@ -197,7 +197,7 @@ Partial Public Class FormMain
     ''' Describes a text-annotation step. Most keys are read unconditionally, and the check box and
     ''' the font block are read only if present.
     ''' </summary>
-    Private Sub PasteAnnoTextProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub PasteAnnoTextProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboPasteAnnoTextOpenReference").DataValue("Text"), "cboPasteAnnoTextOpenReference")
@@ -258,7 +258,7 @@ Partial Public Class FormMain
     ''' <summary>
     ''' Describes a QR-code annotation step. Every key is read unconditionally.
     ''' </summary>
-    Private Sub PasteAnnoQrProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub PasteAnnoQrProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboPasteAnnoQrOpenReference").DataValue("Text"), "cboPasteAnnoQrOpenReference")
@@ -283,7 +283,7 @@ Partial Public Class FormMain
     ''' Describes an image annotation step. The size and resolution group is copied only when it was
     ''' saved.
     ''' </summary>
-    Private Sub PasteAnnoImageProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub PasteAnnoImageProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboPasteAnnoImageOpenReference").DataValue("Text"), "cboPasteAnnoImageOpenReference")
@@ -311,7 +311,7 @@ Partial Public Class FormMain
     ''' Describes a rectangle annotation step. The border and fill values are copied even when their
     ''' check boxes are off.
     ''' </summary>
-    Private Sub PasteAnnoRectProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub PasteAnnoRectProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboPasteAnnoRectOpenReference").DataValue("Text"), "cboPasteAnnoRectOpenReference")
@@ -337,7 +337,7 @@ Partial Public Class FormMain
     ''' Describes a straight-line annotation step. HorVec and VerVec are copied as entered, without
     ''' computing an end point.
     ''' </summary>
-    Private Sub PasteAnnoStraightLineProc(aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub PasteAnnoStraightLineProc(aTemplate As DataClass, aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("cboPasteAnnoStraightLineOpenReference").DataValue("Text"), "cboPasteAnnoStraightLineOpenReference")
@@ -362,7 +362,7 @@ Partial Public Class FormMain
     ''' <summary>
     ''' ByVal is the default in Visual Basic, so this signature behaves the same as the others.
     ''' </summary>
-    Private Sub PrintXdwProc(ByVal aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, ByVal aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub PrintXdwProc(ByVal aTemplate As DataClass, ByVal aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("txtPrintXdwInputFile").DataValue("Text"), "txtPrintXdwInputFile")
@@ -374,7 +374,7 @@ Partial Public Class FormMain
     ''' Describes an imaging step. Color, DPI and DPI type are kept as separate settings for image
     ''' documents and application documents.
     ''' </summary>
-    Private Sub ImagingXdwProc(ByVal aTemplate As DocumentToolOfeDocArrangement.BelvoRo.VB.DataClass, ByVal aSetting As DocumentToolOfeDocArrangement.BelvoRo.VB.TreeDBClass)
+    Private Sub ImagingXdwProc(ByVal aTemplate As DataClass, ByVal aSetting As TreeDBClass)
 
         With aSetting
             aTemplate.AddData(.Thread("txtImagingXdwInputFile").DataValue("Text"), "txtImagingXdwInputFile")

@@ -249,13 +249,13 @@ Partial Public Class FormMain
             ' A Return inside this lambda only leaves the lambda, not WriteReportMain, so canWrite
             ' carries the outcome of the checks back to this thread.
             Me.Invoke(Sub()
-                          If IO.Directory.Exists(IO.Path.GetDirectoryName(Me.txtOutputFilePath.Text)) = False Then
+                          If Directory.Exists(Path.GetDirectoryName(Me.txtOutputFilePath.Text)) = False Then
                               MessageBoxEx.Show(Me, "出力ファイルのフォルダが存在しません。", "DocumentToolOfeDocArrangement", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1)
                               Me.lblStatus.Text = ""
                               Return
                           End If
 
-                          If IO.Path.GetFileName(Me.txtOutputFilePath.Text) = "" Then
+                          If Path.GetFileName(Me.txtOutputFilePath.Text) = "" Then
                               MessageBoxEx.Show(Me, "出力ファイルが指定されていません。", "DocumentToolOfeDocArrangement", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1)
                               Me.lblStatus.Text = ""
                               Return
@@ -271,7 +271,7 @@ Partial Public Class FormMain
             ' Only a .ini extension or a file named exactly eDocArrangement2.db, both compared
             ' case-insensitively, produce output. Any other input writes nothing, which the
             ' command line reports as exit code 1.
-            If IO.Path.GetExtension(iniFilePath).ToLower = ".ini" Then
+            If Path.GetExtension(iniFilePath).ToLower = ".ini" Then
                 Dim datasaveLoad As New DataSaveLoadClass
                 mDataBasicSet = New DataClass
                 mDataProcSet = New DataClass
@@ -286,7 +286,7 @@ Partial Public Class FormMain
 
                 writeHtml()
 
-            ElseIf IO.Path.GetFileName(iniFilePath).ToLower = "edocarrangement2.db" Then
+            ElseIf Path.GetFileName(iniFilePath).ToLower = "edocarrangement2.db" Then
                 If File.Exists(iniFilePath) = False Then
                     Me.Invoke(Sub()
                                   MessageBoxEx.Show(Me, iniFilePath & " が見つかりません。", "DocumentToolOfeDocArrangement", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1)
@@ -298,7 +298,7 @@ Partial Public Class FormMain
 
                 ' A missing schedule database only produces a warning; the report is still written
                 ' without it.
-                If File.Exists(IO.Path.Combine(a2ParentFolderPath, "eDocArrangement2Schedule.db")) = False Then
+                If File.Exists(Path.Combine(a2ParentFolderPath, "eDocArrangement2Schedule.db")) = False Then
                     Me.Invoke(Sub()
                                   MessageBoxEx.Show(Me, "eDocArrangement2Schedule.dbが見つかりません。" & Environment.NewLine &
                                                     "eDocArrangement2.dbと同じフォルダに配置してください。" & Environment.NewLine &
@@ -308,7 +308,7 @@ Partial Public Class FormMain
                     ' schedule connection left from an earlier input.
                     mA2ScheduleSetting = Nothing
                 Else
-                    mA2ScheduleSetting = New TreeDBClass(IO.Path.Combine(a2ParentFolderPath, "eDocArrangement2Schedule.db"), 10000)
+                    mA2ScheduleSetting = New TreeDBClass(Path.Combine(a2ParentFolderPath, "eDocArrangement2Schedule.db"), 10000)
                 End If
 
                 ' Both connections are closed even when opening the input fails; mA2Setting is

@@ -12,7 +12,7 @@ Namespace BelvoRo.VB
 
         Private mEncoding As System.Text.Encoding
         Private mFileName As String
-        Private mWriterHandle As System.IO.StreamWriter
+        Private mWriterHandle As StreamWriter
         '読み込み用データ
         Private mData As ArrayList
         Public Property Data As ArrayList
@@ -76,8 +76,8 @@ Namespace BelvoRo.VB
         ''' <param name="vFileName"></param>
         ''' <remarks></remarks>
         Public Sub Read(ByVal vFileName As String)
-            Dim sr As System.IO.StreamReader
-            Dim fs As System.IO.FileStream
+            Dim sr As StreamReader
+            Dim fs As FileStream
 
             ' Lines are appended to any existing Data, never replacing it, and each line is stored
             ' without its terminator.
@@ -85,8 +85,8 @@ Namespace BelvoRo.VB
                 mData = New ArrayList
             End If
 
-            fs = New System.IO.FileStream(vFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
-            sr = New System.IO.StreamReader(fs, Me.mEncoding)
+            fs = New FileStream(vFileName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            sr = New StreamReader(fs, Me.mEncoding)
 
             Try
                 While True
@@ -110,15 +110,15 @@ Namespace BelvoRo.VB
         ''' <param name="vFileName"></param>
         ''' <remarks></remarks>
         Public Sub ReadToEnd(ByVal vFileName As String)
-            Dim sr As System.IO.StreamReader
-            Dim fs As System.IO.FileStream
+            Dim sr As StreamReader
+            Dim fs As FileStream
 
             If (mData Is Nothing) Then
                 mData = New ArrayList
             End If
 
-            fs = New System.IO.FileStream(vFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
-            sr = New System.IO.StreamReader(fs, Me.mEncoding)
+            fs = New FileStream(vFileName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            sr = New StreamReader(fs, Me.mEncoding)
 
             Try
                 ' The whole file becomes a single element with its line breaks kept as they are.
@@ -168,9 +168,9 @@ Namespace BelvoRo.VB
         ''' <param name="vAppend"></param>
         ''' <remarks></remarks>
         Public Sub Write(ByVal vFileName As String, Optional ByVal vAppend As Boolean = False)
-            Dim sw As System.IO.StreamWriter
+            Dim sw As StreamWriter
             If (mData IsNot Nothing) Then
-                sw = New System.IO.StreamWriter(vFileName, vAppend, Me.mEncoding)
+                sw = New StreamWriter(vFileName, vAppend, Me.mEncoding)
                 Try
                     ' WriteLine appends the line break after each element. Breaks inside an
                     ' element are written as they are.
@@ -193,9 +193,9 @@ Namespace BelvoRo.VB
         ''' <param name="vAppend"></param>
         ''' <remarks>改行コードを強制置換</remarks>
         Public Sub WriteToEnd(ByVal vFileName As String, Optional ByVal vAppend As Boolean = False)
-            Dim sw As System.IO.StreamWriter
+            Dim sw As StreamWriter
             If (mData IsNot Nothing) Then
-                sw = New System.IO.StreamWriter(vFileName, vAppend, Me.mEncoding)
+                sw = New StreamWriter(vFileName, vAppend, Me.mEncoding)
                 Try
                     If (mNewLine <> "") Then
                         sw.NewLine = mNewLine
@@ -260,7 +260,7 @@ Namespace BelvoRo.VB
             ' in all.
             For nCount = 1 To 50
                 Try
-                    mWriterHandle = New System.IO.StreamWriter(vFileName, vAppend, Me.mEncoding)
+                    mWriterHandle = New StreamWriter(vFileName, vAppend, Me.mEncoding)
                     If (mNewLine <> "") Then
                         mWriterHandle.NewLine = mNewLine
                     End If
@@ -557,7 +557,7 @@ Exit_For:
         End Function
 
 #Region " IDisposable の実装 "
-        Public Sub Dispose() Implements System.IDisposable.Dispose
+        Public Sub Dispose() Implements IDisposable.Dispose
             If (mWriterHandle IsNot Nothing) Then
                 mWriterHandle.Dispose()
             End If

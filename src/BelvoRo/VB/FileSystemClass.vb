@@ -197,7 +197,7 @@ Public Class FileSystemClass
         Dim wFindFileData As New WIN32_FIND_DATA
         ' Every handle other than -1 is closed by the Finally below, including when a handler
         ' cancels or an exception leaves the loop.
-        Dim hFindFirstFile As Long : hFindFirstFile = FindFirstFile(IO.Path.Combine(vFolder, "*"), wFindFileData)
+        Dim hFindFirstFile As Long : hFindFirstFile = FindFirstFile(Path.Combine(vFolder, "*"), wFindFileData)
 
         If hFindFirstFile <> INVALID_HANDLE_VALUE Then
             Try
@@ -221,7 +221,7 @@ Public Class FileSystemClass
                             SetOptionOfDate(vFolder, vFolderName)
 
                             If (mFindOption And eFindOption.FolderSize) = eFindOption.FolderSize Then
-                                Dim wDirectoryInfo As New DirectoryInfo(IO.Path.Combine(vFolder, vFolderName))
+                                Dim wDirectoryInfo As New DirectoryInfo(Path.Combine(vFolder, vFolderName))
                                 mSize = GetDirectorySize(wDirectoryInfo)
                             End If
 
@@ -235,7 +235,7 @@ Public Class FileSystemClass
                             If (mFindOption And eFindOption.SearchSubFolder) = eFindOption.SearchSubFolder Then
                                 ' Recursion only happens when SearchSubFolder is set; without it,
                                 ' folders are reported (if Folder is set) but never entered.
-                                GetFilesWithEvents(IO.Path.Combine(vFolder, wFindFileData.fileName), vFile)
+                                GetFilesWithEvents(Path.Combine(vFolder, wFindFileData.fileName), vFile)
                                 ' A cancel inside the subfolder ends this level too.
                                 If mCancelGetFilesWithEvents Then
                                     Exit Sub
@@ -256,7 +256,7 @@ Public Class FileSystemClass
                                 SetOptionOfDate(vFolder, vFileName)
 
                                 If (mFindOption And eFindOption.FileSize) = eFindOption.FileSize Then
-                                    Dim wFileInfo As New FileInfo(IO.Path.Combine(vFolder, vFileName))
+                                    Dim wFileInfo As New FileInfo(Path.Combine(vFolder, vFileName))
                                     mSize = wFileInfo.Length
                                 End If
 
@@ -297,7 +297,7 @@ Public Class FileSystemClass
             End If
 
             ' メッセージの判定
-            Throw New Exception("ファイル検索でエラーが発生しました。" + moStringBupPath.ToString + "Path=""" + IO.Path.Combine(vFolder, "*") + """")
+            Throw New Exception("ファイル検索でエラーが発生しました。" + moStringBupPath.ToString + "Path=""" + Path.Combine(vFolder, "*") + """")
 
         End If
 
@@ -306,11 +306,11 @@ Public Class FileSystemClass
     Private Sub SetOptionOfDate(ByRef vFolderName As String, ByRef vFileName As String)
 
         If (mFindOption And eFindOption.CreationTime) = eFindOption.CreationTime Then
-            mCreationTime = IO.File.GetCreationTime(IO.Path.Combine(vFolderName, vFileName))
+            mCreationTime = File.GetCreationTime(Path.Combine(vFolderName, vFileName))
         End If
 
         If (mFindOption And eFindOption.LastWriteTime) = eFindOption.LastWriteTime Then
-            mLastWriteTime = IO.File.GetLastWriteTime(IO.Path.Combine(vFolderName, vFileName))
+            mLastWriteTime = File.GetLastWriteTime(Path.Combine(vFolderName, vFileName))
         End If
 
     End Sub
@@ -320,11 +320,11 @@ Public Class FileSystemClass
         If (mFindOption And eFindOption.CreationTime) = eFindOption.CreationTime Then
             ' The slot numbers 4 and 5 equal eProperty.CreationTime and eProperty.LastWriteTime,
             ' so they must stay aligned with that enum's order.
-            vThread.AddData(Format((IO.File.GetCreationTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), 4)
+            vThread.AddData(Format((File.GetCreationTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), 4)
         End If
 
         If (mFindOption And eFindOption.LastWriteTime) = eFindOption.LastWriteTime Then
-            vThread.AddData(Format((IO.File.GetLastWriteTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), 5)
+            vThread.AddData(Format((File.GetLastWriteTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), 5)
         End If
 
     End Sub
@@ -383,12 +383,12 @@ Public Class FileSystemClass
                     SetOptionOfDate2(wThread, wPath)
 
                     If (mFindOption And eFindOption.FileSize) = eFindOption.FileSize Then
-                        Dim wFileInfo As New IO.FileInfo(wPath)
+                        Dim wFileInfo As New FileInfo(wPath)
                         .AddData(wFileInfo.Length, eProperty.FileSize)
                     End If
 
                     If (mFindOption And eFindOption.Attribute) = eFindOption.Attribute Then
-                        Dim wFileInfo As New IO.FileInfo(wPath)
+                        Dim wFileInfo As New FileInfo(wPath)
                         .AddData(wFileInfo.Attributes, eProperty.Attribute)
                     End If
 
@@ -472,7 +472,7 @@ Public Class FileSystemClass
             End If
 
             If (mFindOption And eFindOption.Attribute) = eFindOption.Attribute Then
-                Dim wFileInfo As New IO.FileInfo(vPath)
+                Dim wFileInfo As New FileInfo(vPath)
                 .AddData(wFileInfo.Attributes, eProperty.Attribute)
             End If
         End With
@@ -520,7 +520,7 @@ Public Class FileSystemClass
                 wSuccess = True
             Catch ex As Exception
                 wCount += 1
-                Threading.Thread.Sleep(100)
+                Thread.Sleep(100)
                 wMessage = ex.Message
             End Try
         Loop Until wSuccess Or wCount >= vSecond * 10
@@ -552,7 +552,7 @@ Public Class FileSystemClass
                 wSuccess = True
             Catch ex As Exception
                 wCount += 1
-                Threading.Thread.Sleep(100)
+                Thread.Sleep(100)
                 wMessage = ex.Message
             End Try
         Loop Until wSuccess Or wCount >= vSecond * 10
@@ -578,7 +578,7 @@ Public Class FileSystemClass
                 wSuccess = True
             Catch ex As Exception
                 wCount += 1
-                Threading.Thread.Sleep(100)
+                Thread.Sleep(100)
                 wMessage = ex.Message
             End Try
         Loop Until wSuccess Or wCount >= vSecond * 10
@@ -602,7 +602,7 @@ Public Class FileSystemClass
                 wSuccess = True
             Catch ex As Exception
                 wCount += 1
-                Threading.Thread.Sleep(100)
+                Thread.Sleep(100)
                 wMessage = ex.Message
             End Try
         Loop Until wSuccess Or wCount >= vSecond * 10
@@ -624,7 +624,7 @@ Public Class FileSystemClass
                 wSuccess = True
             Catch ex As Exception
                 wCount += 1
-                Threading.Thread.Sleep(100)
+                Thread.Sleep(100)
                 wMessage = ex.Message
             End Try
         Loop Until wSuccess Or wCount >= vSecond * 10
@@ -649,7 +649,7 @@ Public Class FileSystemClass
 
             wCol.Add(FileLen(vFileName))
 
-            Threading.Thread.Sleep(200)
+            Thread.Sleep(200)
 
         Next
 
@@ -752,10 +752,10 @@ Public Class FileSystemClass
 
     Public Shared Function CreateFileName(ByVal aFullPath As String) As String
 
-        Dim wPath As String = IO.Path.GetDirectoryName(aFullPath)
-        Dim wName As String = IO.Path.GetFileName(aFullPath)
+        Dim wPath As String = Path.GetDirectoryName(aFullPath)
+        Dim wName As String = Path.GetFileName(aFullPath)
 
-        Return IO.Path.Combine(wPath, CreateFileName(wName, wPath))
+        Return Path.Combine(wPath, CreateFileName(wName, wPath))
 
     End Function
 
@@ -771,14 +771,14 @@ Public Class FileSystemClass
         Dim wFileName As String = aFileName
 
         Dim wBase As String = Path.GetFileNameWithoutExtension(aFileName)
-        Dim wExtension As String = IO.Path.GetExtension(wFileName)
+        Dim wExtension As String = Path.GetExtension(wFileName)
 
         Dim i As Long = 1
 
         ' The name is returned unchanged if it is free. Otherwise numbered names are tried in
         ' order, e.g. "report.pdf" becomes "report_0001.pdf", then "report_0002.pdf". Past 9999
         ' the number simply gets more digits.
-        While IO.File.Exists(IO.Path.Combine(wPathName, wFileName))
+        While File.Exists(Path.Combine(wPathName, wFileName))
 
             wFileName = wBase + "_" + Format(i, "0000") + wExtension
 
@@ -799,7 +799,7 @@ Public Class FileSystemClass
         Dim wFolderName As String = aFolderName
         Dim i As Long = 1
 
-        While IO.Directory.Exists(wFolderName)
+        While Directory.Exists(wFolderName)
 
             ' The suffix is added to the whole path as given, e.g. "C:\out\batch" becomes
             ' "C:\out\batch_0001".

@@ -20,7 +20,7 @@ Public Class MySQLiteDataReader
 		mSQLiteDataReader = aReader
 		mMySQLiteDataField = New MySQLiteDataField(mSQLiteDataReader)
 	End Sub
-	Public ReadOnly Property BaseSQLiteDataReader() As SqliteDataReader
+	Public ReadOnly Property BaseSQLiteDataReader() As SQLiteDataReader
 		Get
 			Return mSQLiteDataReader
 		End Get

@@ -9,8 +9,8 @@ Public Class SQLiteClass
 	Inherits BaseDatabase
 	Implements IDisposable
 
-	Private mConnectionStringBuilder As SQLite.SQLiteConnectionStringBuilder
-	Private mConnection As SQLite.SQLiteConnection
+	Private mConnectionStringBuilder As SQLiteConnectionStringBuilder
+	Private mConnection As SQLiteConnection
 	Private mTrans As SQLiteTransaction
 	Private mSQL As String
 	''' <summary>
@@ -18,7 +18,7 @@ Public Class SQLiteClass
 	''' process.
 	''' </summary>
 	Private mRunningCounter As Long			' 実行中数（Interlockedで使う）
-	Public ReadOnly Property Connection() As SQLite.SQLiteConnection
+	Public ReadOnly Property Connection() As SQLiteConnection
 		Get
 			Return mConnection
 		End Get
@@ -163,7 +163,7 @@ Public Class SQLiteClass
 				With lReader
 					Do While .Read
 						rc += 1
-						Dim args As New BaseDatabase.EventArgsRead(lReader, rc)
+						Dim args As New EventArgsRead(lReader, rc)
 						aReadFetch.Invoke(args)
 						' Setting Cancel in the callback stops after the current row. rc has
 						' already counted that row, so aReadNoneRecord is skipped.
@@ -238,7 +238,7 @@ Optional ByVal aReadNoneRecord As DelegateReadNoneRecordBlock = Nothing)
 	''' <summary>
 	''' Views are listed as well. Only the keys matter; the values are always empty.
 	''' </summary>
-	Public Overrides Function GetTableList() As System.Collections.Generic.Dictionary(Of String, String)
+	Public Overrides Function GetTableList() As Dictionary(Of String, String)
 		If mConnection Is Nothing Then
 			_New()
 		End If

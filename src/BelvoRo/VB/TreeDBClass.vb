@@ -1313,7 +1313,7 @@ Public Class TreeDBClass
             Else
                 strOrder = "desc"
             End If
-            If pSortExArgument.CompareType = TreeDBClass.eValueType._String Then
+            If pSortExArgument.CompareType = eValueType._String Then
                 aOrder.Add(String.Format("{0} {1}", pSortExArgument.Key, strOrder))
             Else
                 aOrder.Add(String.Format("cast ({0} as real) {1}", pSortExArgument.Key, strOrder))
@@ -1412,7 +1412,7 @@ Public Class TreeDBClass
                     Dim bRecordExist As Boolean
 
                     With args.Field
-                        Dim pBundlePath As String = System.Text.RegularExpressions.Regex.Replace(.GetString("itempath"), "^" & System.Text.RegularExpressions.Regex.Escape(pPath & aFromPath), pPath & aToPath)
+                        Dim pBundlePath As String = Regex.Replace(.GetString("itempath"), "^" & Regex.Escape(pPath & aFromPath), pPath & aToPath)
                         bRecordExist = False
 
                         Me.mSqlite.ReadOnce( _
@@ -1601,12 +1601,12 @@ Public Class TreeDBClass
 
                     With args.Field
                         Dim pBundlePath As String = .GetString("itempath")
-                        Dim pFromPath3 = System.Text.RegularExpressions.Regex.Escape(pFromPath2 & pFromKeys(0) & pFromKeys(1) & "\")
+                        Dim pFromPath3 = Regex.Escape(pFromPath2 & pFromKeys(0) & pFromKeys(1) & "\")
 
                         ' Only the leading source prefix is replaced, with regex metacharacters in
                         ' the path escaped. With CurrentPath "\root\", from "\a\b\" and to "\c\",
                         ' "\root\a\b\x\" becomes "\root\c\x\".
-                        pBundlePath = System.Text.RegularExpressions.Regex.Replace(pBundlePath, "^" & pFromPath3, pToPath2 & pToKeys(0) & pToKeys(1) & "\")
+                        pBundlePath = Regex.Replace(pBundlePath, "^" & pFromPath3, pToPath2 & pToKeys(0) & pToKeys(1) & "\")
 
                         bRecordExist = False
                         aToTreeDB.Sqlite.ReadOnce( _
@@ -1646,7 +1646,7 @@ Public Class TreeDBClass
     ''' キーのパスを返します。
     ''' </summary>
     Public Function GetPathOfKey() As String
-        Return System.Text.RegularExpressions.Regex.Replace(Me.mCurrentPath, "^\\root\\", "\")
+        Return Regex.Replace(Me.mCurrentPath, "^\\root\\", "\")
     End Function
     Public Delegate Sub DelegateVisit(ByVal vObj As TreeDBClass)
     Public Sub Accept(ByVal pDelegateVisit As DelegateVisit)
