@@ -39,7 +39,7 @@ Partial Public Class FormMain
         End With
         ' Column 0 is the full path. The loop needs a parent registered before any child looks it
         ' up, and sorting puts each folder ahead of its contents.
-        lFileSystem.Data.SortExNatural("0", DataClass.eSortOrder.Ascending, DataClass.eValueType.StringX)
+        lFileSystem.Data.SortExNatural(FileSystemClass.eProperty.FullPath, DataClass.eSortOrder.Ascending, DataClass.eValueType.StringX)
         '設定ファイル
         Dim lDataSaveLoad As New DataSaveLoadClass
         Dim lData As New DataClass
@@ -51,10 +51,10 @@ Partial Public Class FormMain
         ' text must not end with a backslash.
         lData.AddReference(aData("List").CreateThread("1"), txtTopFolderPath.Text)
         For Each lKey1 As String In lFileSystem.Data.Key()
-            Dim lFullPath As String = lFileSystem.Data(lKey1).DataValue(0)
+            Dim lFullPath As String = lFileSystem.Data(lKey1).DataValue(FileSystemClass.eProperty.FullPath)
             ' E.g. top "C:\Docs" and "C:\Docs\A\b.pdf" give "\A\b.pdf".
             Dim lRelativePath As String = lFullPath.Substring(txtTopFolderPath.Text.Length)
-            Dim lExt As String = lFileSystem.Data(lKey1).DataValue(3)
+            Dim lExt As String = lFileSystem.Data(lKey1).DataValue(FileSystemClass.eProperty.Attribute)
             Dim lDifference As String = GetDifference(lFullPath, txtTopFolderPath.Text)
             ' A set Directory bit in column 3 marks a folder; anything else is a file.
             If (lExt And FileSystemClass.eAttribute.Directory) = FileSystemClass.eAttribute.Directory Then

@@ -318,13 +318,11 @@ Public Class FileSystemClass
     Private Sub SetOptionOfDate2(ByRef vThread As DataClass, ByRef vFullPath As String)
 
         If (mFindOption And eFindOption.CreationTime) = eFindOption.CreationTime Then
-            ' The slot numbers 4 and 5 equal eProperty.CreationTime and eProperty.LastWriteTime,
-            ' so they must stay aligned with that enum's order.
-            vThread.AddData(Format((File.GetCreationTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), 4)
+            vThread.AddData(Format((File.GetCreationTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), eProperty.CreationTime)
         End If
 
         If (mFindOption And eFindOption.LastWriteTime) = eFindOption.LastWriteTime Then
-            vThread.AddData(Format((File.GetLastWriteTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), 5)
+            vThread.AddData(Format((File.GetLastWriteTime(vFullPath)), "yyyy/MM/dd HH:mm:ss"), eProperty.LastWriteTime)
         End If
 
     End Sub

@@ -216,7 +216,7 @@ Optional ByVal aReadNoneRecord As DelegateReadNoneRecordBlock = Nothing)
 				.AddOperator("type", "=", vTypeName, SqlCreateClass.enumDataType.T_STRING, "")
 				.AddOperator("name", "=", vName, SqlCreateClass.enumDataType.T_STRING, "")
 			End With
-			.Where = .Block("条件", "SqlBlockClassNullString", "").CreateWhere()
+			.Where = .Block("条件", SqlBlockClass.NullString, "").CreateWhere()
 		End With
 		Dim lSelect As String = lSql.CreateSelect
 		Try
@@ -252,7 +252,7 @@ Optional ByVal aReadNoneRecord As DelegateReadNoneRecordBlock = Nothing)
 				.AddOperator("type", "=", "table", SqlCreateClass.enumDataType.T_STRING, "")
 				.AddOperator("type", "=", "view", SqlCreateClass.enumDataType.T_STRING, "")
 			End With
-			.Where = .Block("条件", "SqlBlockClassNullString", "").CreateWhere()
+			.Where = .Block("条件", SqlBlockClass.NullString, "").CreateWhere()
 		End With
 		Dim lSelect As String = lSql.CreateSelect
 		Try
