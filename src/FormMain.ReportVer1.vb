@@ -100,9 +100,7 @@ Partial Public Class FormMain
                                 .AddData("監視しない", "ScheduleType")
                                 ' Even when nothing is watched, the list still gets one row
                                 ' holding "-". This way the template's folder list is never empty.
-                                Dim vSearchFolderList As DataClass = .CreateThread("SearchFolderList")
-                                Dim vSearchFolder As DataClass = vSearchFolderList.CreateThread(CStr(1))
-                                vSearchFolder.AddData("-", "SearchFolder")
+                                .CreateThread("SearchFolderList").CreateThread("1").AddData("-", "SearchFolder")
                             End If
                             If GetDetailSet(vDataName).Thread("chkProcBeforeSort").DataValue("Value") <> "0" Then
                                 .AddData("True", "ProcBeforeSort")

@@ -266,7 +266,7 @@ Namespace BelvoRo.VB
 						' through Grouping.
 						If mGroupData.Thread(vGroupName).Exists(xControl.Name) Then
 							Call PropertySet(vThread, vGroupName, xControl, "SplitContainer")
-							.CreateThread(CType(xControl, SplitContainer).Name).AddData(CType(xControl, SplitContainer).SplitterDistance, "SplitterDistance")
+							.CreateThread(xControl.Name).AddData(CType(xControl, SplitContainer).SplitterDistance, "SplitterDistance")
 						End If
 						SaveControl(vThread, vGroupName, xControl.Controls)
 					ElseIf TypeOf xControl Is TabControl Then
@@ -275,7 +275,7 @@ Namespace BelvoRo.VB
 						Next
 						If mGroupData.Thread(vGroupName).Exists(xControl.Name) Then
 							Call PropertySet(vThread, vGroupName, xControl, "Tab")
-							.CreateThread(CType(xControl, TabControl).Name).AddData(CType(xControl, TabControl).SelectedIndex, "SelectedIndex")
+							.CreateThread(xControl.Name).AddData(CType(xControl, TabControl).SelectedIndex, "SelectedIndex")
 						End If
 					End If
 
@@ -349,8 +349,7 @@ Namespace BelvoRo.VB
 								Dim xColumn As Object = CType(vControl, DataGridView).Columns(CInt(xSubItemKey))
 								Select Case True
 									Case TypeOf xColumn Is DataGridViewTextBoxColumn
-										Dim xText As String = xData.Thread(xItemKey).DataValue(xSubItemKey)
-										CType(vControl, DataGridView).Item(CInt(xSubItemKey), CInt(xItemKey)).Value = xText
+										CType(vControl, DataGridView).Item(CInt(xSubItemKey), CInt(xItemKey)).Value = xData.Thread(xItemKey).DataValue(xSubItemKey)
 									Case TypeOf xColumn Is DataGridViewCheckBoxColumn
 										' Save writes "" for a Nothing cell, which comes back here
 										' as unchecked.

@@ -187,10 +187,10 @@ Public Class ParseOfHtmlTemplateClass
             If Not (mBlockStartIndex.ContainsKey(mAttribute.DataValue("ref"))) Then Throw New Exception(GetErrorString("refblockタグのref属性で指定されたblockタグ(name=" & Chr(34) & mAttribute.DataValue("ref") & Chr(34) & ")が未定義です。"))
             ' When the current path has no data the refblock renders nothing and no stack is
             ' touched.
-            If mData.ExistsOfPath((FileSystemClass.AddYen(mAttribute.DataValue("current")))) Then
+            If mData.ExistsOfPath(FileSystemClass.AddYen(mAttribute.DataValue("current"))) Then
                 ' The path is pushed so #PATH_CURRENT inside the block yields it; the loop entry
                 ' gives #LC and #LS a level whose count is 1.
-                mStLoopPath.Push((FileSystemClass.DelYen(mAttribute.DataValue("current"))))
+                mStLoopPath.Push(FileSystemClass.DelYen(mAttribute.DataValue("current")))
                 mStRefBlockEndIndex.Push(mToken.EndPoint)
                 mStringTokenizer.Index = mBlockStartIndex(mAttribute.DataValue("ref"))
                 Dim lStackData As LoopStackData = New LoopStackData

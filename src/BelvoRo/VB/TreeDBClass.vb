@@ -1746,13 +1746,12 @@ Public Class TreeDBClass
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetMaxSortOrder(ByVal aPath As String) As String
-        Dim pPath As String = aPath
         Dim pSortOrder As String = "1"
 
         Me.mSqlite.RunSeriesProcessing( _
         Sub()
             Me.mSqlite.ReadOnce( _
-            "select sortorder from TreeData where itempath = " & pPath & " order by sortorder desc limit 1", _
+            "select sortorder from TreeData where itempath = " & aPath & " order by sortorder desc limit 1", _
             Sub(args As BaseDatabase.EventArgsRead)
                 If Not args.Field.IsDBNull("sortorder") Then
                     pSortOrder = CStr(args.Field.GetDouble("sortorder") + 1)
@@ -1770,14 +1769,12 @@ Public Class TreeDBClass
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetSortOrder(ByVal aPath As String, ByVal aKey As String) As Double
-        Dim pPath As String = aPath
-        Dim pKey As String = aKey
         Dim pSortOrder As Double = 1
 
         Me.mSqlite.RunSeriesProcessing( _
         Sub()
             Me.mSqlite.ReadOnce( _
-            "select sortorder from TreeData where itempath = " & pPath & " and itemkey = " & pKey, _
+            "select sortorder from TreeData where itempath = " & aPath & " and itemkey = " & aKey, _
             Sub(args As BaseDatabase.EventArgsRead)
                 If Not args.Field.IsDBNull("sortorder") Then
                     pSortOrder = args.Field.GetDouble("sortorder")
@@ -1978,9 +1975,8 @@ Public Class TreeDBClass
         ''' <returns></returns>
         Default Public Property Index(ByVal path As String, ByVal index_ As Integer) As String
             Get
-                Dim pPath = path
-                If Me.mCacheIndex.ContainsKey(pPath) AndAlso Me.mCacheIndex(pPath).ContainsKey(index_) Then
-                    Return Me.mCacheIndex(pPath)(index_)
+                If Me.mCacheIndex.ContainsKey(path) AndAlso Me.mCacheIndex(path).ContainsKey(index_) Then
+                    Return Me.mCacheIndex(path)(index_)
                 Else
                     Return Nothing
                 End If
