@@ -50,14 +50,14 @@ Partial Public Class FormMain
         ' The top folder text is the root key, and parent keys are cut from child paths, so that
         ' text must not end with a backslash.
         lData.AddReference(aData("List").CreateThread("1"), txtTopFolderPath.Text)
-        For Each lKey1 As String In lFileSystem.Data.Key()
-            Dim lFullPath As String = lFileSystem.Data(lKey1).DataValue(FileSystemClass.eProperty.FullPath)
+        For Each lKey As String In lFileSystem.Data.Key()
+            Dim lFullPath As String = lFileSystem.Data(lKey).DataValue(FileSystemClass.eProperty.FullPath)
             ' E.g. top "C:\Docs" and "C:\Docs\A\b.pdf" give "\A\b.pdf".
             Dim lRelativePath As String = lFullPath.Substring(txtTopFolderPath.Text.Length)
-            Dim lExt As String = lFileSystem.Data(lKey1).DataValue(FileSystemClass.eProperty.Attribute)
+            Dim lAttribute As String = lFileSystem.Data(lKey).DataValue(FileSystemClass.eProperty.Attribute)
             Dim lDifference As String = GetDifference(lFullPath, txtTopFolderPath.Text)
             ' A set Directory bit in column 3 marks a folder; anything else is a file.
-            If (lExt And FileSystemClass.eAttribute.Directory) = FileSystemClass.eAttribute.Directory Then
+            If (lAttribute And FileSystemClass.eAttribute.Directory) = FileSystemClass.eAttribute.Directory Then
                 ' Dropping the last "\segment" gives the parent key: "C:\Docs\A\B" becomes
                 ' "C:\Docs\A".
                 lData.AddReference(lData.DataReference(Regex.Replace(lFullPath, "[\\/][^\\/]+$", "")).CreateThread("List").CreateThread(""), lFullPath)
@@ -90,10 +90,10 @@ Partial Public Class FormMain
         Return CommonLibClass.GetStringWithRegEx(aPath, "([^\\/]+)$", RegexOptions.None)
     End Function
 
-    Private Function GetDifference(aString1 As String, aString2 As String) As String
-        ' Takes the tail after Len(aString2) characters without checking it is a prefix; a shorter
-        ' aString1 gives a negative length and Mid throws.
-        Return Mid(aString1, Len(aString2) + 1, Len(aString1) - Len(aString2))
+    Private Function GetDifference(aFullPath As String, aBasePath As String) As String
+        ' Takes the tail after Len(aBasePath) characters without checking it is a prefix; a shorter
+        ' aFullPath gives a negative length and Mid throws.
+        Return Mid(aFullPath, Len(aBasePath) + 1, Len(aFullPath) - Len(aBasePath))
     End Function
 
     Private Function GetSettingName(aName As String) As String

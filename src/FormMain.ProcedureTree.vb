@@ -19,119 +19,119 @@ Partial Public Class FormMain
                 ' and threads are skipped, and they do not consume a number.
                 If wkTreeDb.DataType(key) = TreeDBClass.eDataType.Thread Then
                     If wkTreeDb.Thread(key).DataValue("ThreadType") = "Node" Then
-                        Dim Text As String = wkTreeDb.Thread(key).DataValue("Text")
-                        Dim Tag As String = wkTreeDb.Thread(key).DataValue("Tag")
+                        Dim wkName As String = wkTreeDb.Thread(key).DataValue("Text")
+                        Dim wkTag As String = wkTreeDb.Thread(key).DataValue("Tag")
                         ' wkProcTree is reassigned for every step, so each settings call writes
                         ' only into the thread just created for that step.
                         wkProcTree = .CreateThread(CStr(i))
-                        wkProcTree.AddData(Text, "Name")
+                        wkProcTree.AddData(wkName, "Name")
                         ' These four entries are written before the Select Case, so a step whose
                         ' Tag has no matching branch still appears with its name, subtext, icon
                         ' and type, just without settings.
-                        wkProcTree.AddData(GetProcTitleSubText(Tag), "ProcTitleSubText")
-                        wkProcTree.AddData(GetIconText(Tag), "ProcIcon")
-                        wkProcTree.AddData(Tag, "ProcType")
+                        wkProcTree.AddData(GetProcTitleSubText(wkTag), "ProcTitleSubText")
+                        wkProcTree.AddData(GetIconText(wkTag), "ProcIcon")
+                        wkProcTree.AddData(wkTag, "ProcType")
                         ' Each branch reads the step's settings from the child thread named after
                         ' its own Tag.
-                        Select Case Tag
+                        Select Case wkTag
                             Case "HomeType"
-                                HomeProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                HomeProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "SequentialNumberListType"
-                                SequentialNumberListProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                SequentialNumberListProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "SequentialNumberType"
-                                SequentialNumberProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                SequentialNumberProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "DatabaseListType"
-                                DatabaseListProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                DatabaseListProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "DatabaseType"
-                                DatabaseProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                DatabaseProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "MailServerListType"
-                                MailServerListProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                MailServerListProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "MailServerType"
-                                MailServerProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                MailServerProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "BatchListType"
-                                BatchListProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                BatchListProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "BatchType"
-                                BatchProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                BatchProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopFileType"
-                                LoopFileProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopFileProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopTextType"
-                                LoopTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopRecordType"
-                                LoopRecordProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopRecordProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopType"
-                                LoopProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopProcessType"
-                                LoopProcessProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopProcessProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopXdwPageType"
-                                LoopXdwPageProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopXdwPageProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "LoopXdwAnnotationType"
-                                LoopXdwAnnotationProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                LoopXdwAnnotationProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "CommandType"
-                                CommandProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                CommandProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "CreateFolderType"
-                                CreateFolderProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                CreateFolderProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "ConvertPdfType"
-                                ConvertPdfProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                ConvertPdfProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "CommentType"
-                                CommentProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                CommentProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "MacroType"
-                                MacroProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                MacroProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "ReadTextType"
-                                ReadTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                ReadTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "WriteTextOpenType"
-                                WriteTextOpenProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                WriteTextOpenProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "WriteTextType"
-                                WriteTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                WriteTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "WriteTextCloseType"
-                                WriteTextCloseProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                WriteTextCloseProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "ExecuteSqlType"
-                                ExecuteSqlProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                ExecuteSqlProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "DbConnectType"
-                                DbConnectProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                DbConnectProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "IfType"
-                                IfProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                IfProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "SearchFileType"
-                                SearchFileProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                SearchFileProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "SearchProcessType"
-                                SearchProcessProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                SearchProcessProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "ArchiveType"
-                                ArchiveProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                ArchiveProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "OpenXdwType"
-                                OpenXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                OpenXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "CloseXdwType"
-                                CloseXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                CloseXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "XdwGetAnnotationType"
-                                XdwGetAnnotationProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                XdwGetAnnotationProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             ' Move and copy steps share one settings routine. ProcType above still
                             ' records which of the two the step is.
                             Case "FileMoveType"
-                                FileMoveCopyProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                FileMoveCopyProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "FileCopyType"
-                                FileMoveCopyProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                FileMoveCopyProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "DeleteFileType"
-                                DeleteFileProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                DeleteFileProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "FolderType"
-                                FolderProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                FolderProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "PasteAnnoTextType"
-                                PasteAnnoTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                PasteAnnoTextProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "PasteAnnoQrType"
-                                PasteAnnoQrProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                PasteAnnoQrProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "PasteAnnoImageType"
-                                PasteAnnoImageProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                PasteAnnoImageProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "PasteAnnoRectType"
-                                PasteAnnoRectProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                PasteAnnoRectProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "PasteAnnoStraightLineType"
-                                PasteAnnoStraightLineProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                PasteAnnoStraightLineProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "PrintXdwType"
-                                PrintXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                PrintXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "ImagingXdwType"
-                                ImagingXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                ImagingXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "DecodeQrType"
-                                DecodeQrProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                DecodeQrProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "OcrType"
-                                OcrProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                OcrProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                             Case "ConvertXdwType"
-                                ConvertXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(Tag))
+                                ConvertXdwProc(wkProcTree, wkTreeDb.Thread(key).Thread(wkTag))
                         End Select
                         ' The counter is advanced before recursing. This makes the first child
                         ' take the next number after its parent; moving the increment below the
@@ -142,8 +142,8 @@ Partial Public Class FormMain
                         ' rather than by name. Children go under its "ProcListTree" thread, which
                         ' mirrors the step nesting of the saved procedure.
                         Dim wkProcTree2 As DataClass = templateTree.CreateThread("")
-                        wkProcTree2.AddData(Text, "Name")
-                        wkProcTree2.AddData(GetIconText(Tag), "IconType")
+                        wkProcTree2.AddData(wkName, "Name")
+                        wkProcTree2.AddData(GetIconText(wkTag), "IconType")
                         ' The recursion scans the step's own thread again. Its settings thread is
                         ' not a "Node" and is skipped, so only nested steps are picked up.
                         ReadProcedure(i, template, wkProcTree2.CreateThread("ProcListTree"), wkTreeDb.Thread(key))

@@ -420,10 +420,10 @@ Partial Public Class FormMain
                                 wkData.AddData("1", "Description")
                                 wkData.AddData(wkDesciption, "txtBatchDescription")
                             End If
-                            Dim wkProljectName As String = wkTreeDb.Thread(wkKey).Thread("BatchType").Thread("txtBatchErrorProc").DataValue("Text")
-                            If wkProljectName <> "" Then
+                            Dim wkErrorProc As String = wkTreeDb.Thread(wkKey).Thread("BatchType").Thread("txtBatchErrorProc").DataValue("Text")
+                            If wkErrorProc <> "" Then
                                 wkData.AddData("1", "ErrorProc")
-                                wkData.AddData(wkProljectName, "txtBatchErrorProc")
+                                wkData.AddData(wkErrorProc, "txtBatchErrorProc")
                             End If
                             Dim wkLogMode As String = wkTreeDb.Thread(wkKey).Thread("BatchType").Thread("cboBatchLog").DataValue("SelectedValue")
                             wkData.AddData(wkLogMode, "BatchLog")

@@ -142,7 +142,7 @@ Namespace BelvoRo.VB
 		''' <param name="vThread">地域データ</param>
 		''' <param name="vContainer">コンテナ</param>
 		Public Sub LoadControl(vThread As DataClass, vContainer As Control.ControlCollection)
-			Dim x As DataClass
+			Dim xData As DataClass
 
 			With vThread
 				For Each xControl As Control In vContainer
@@ -154,11 +154,11 @@ Namespace BelvoRo.VB
 						LoadControl(vThread, xControl.Controls)
 					ElseIf TypeOf xControl Is SplitContainer Then
 						If .Exists(xControl.Name) Then
-							x = .Thread(xControl.Name)
+							xData = .Thread(xControl.Name)
 							' A stored distance the current layout cannot accept is ignored,
 							' leaving the splitter where it is.
 							Try
-								CType(xControl, SplitContainer).SplitterDistance = x.DataValue("SplitterDistance")
+								CType(xControl, SplitContainer).SplitterDistance = xData.DataValue("SplitterDistance")
 							Catch ex As Exception
 							End Try
 						End If
@@ -171,18 +171,18 @@ Namespace BelvoRo.VB
 							Next
 						End If
 						If .Exists(xControl.Name) Then
-							x = .Thread(xControl.Name)
+							xData = .Thread(xControl.Name)
 							' Only a numeric stored index is applied.
-							If IsNumeric(x.DataValue("SelectedIndex")) Then
-								CType(xControl, TabControl).SelectedIndex = x.DataValue("SelectedIndex")
+							If IsNumeric(xData.DataValue("SelectedIndex")) Then
+								CType(xControl, TabControl).SelectedIndex = xData.DataValue("SelectedIndex")
 							End If
 						End If
 					ElseIf TypeOf xControl Is DataGridView Then
 						LoadDataGridView(vThread, xControl)
 					ElseIf TypeOf xControl Is TextBox Then
 						If .Exists(xControl.Name) Then
-							x = .Thread(xControl.Name)
-							CType(xControl, TextBox).Text = x.DataValue("Text")
+							xData = .Thread(xControl.Name)
+							CType(xControl, TextBox).Text = xData.DataValue("Text")
 						End If
 					ElseIf TypeOf xControl Is ComboBox Then
 						LoadComboAndListBox(vThread, xControl, "ComboBox")
@@ -190,18 +190,18 @@ Namespace BelvoRo.VB
 						LoadComboAndListBox(vThread, xControl, "ListBox")
 					ElseIf TypeOf xControl Is CheckBox Then
 						If .Exists(xControl.Name) Then
-							x = .Thread(xControl.Name)
-							CType(xControl, CheckBox).Checked = x.DataValue("Checked")
+							xData = .Thread(xControl.Name)
+							CType(xControl, CheckBox).Checked = xData.DataValue("Checked")
 						End If
 					ElseIf TypeOf xControl Is Label Then
 						If .Exists(xControl.Name) Then
-							x = .Thread(xControl.Name)
-							CType(xControl, Label).Text = x.DataValue("Text")
+							xData = .Thread(xControl.Name)
+							CType(xControl, Label).Text = xData.DataValue("Text")
 						End If
 					ElseIf TypeOf xControl Is RadioButton Then
 						If .Exists(xControl.Name) Then
-							x = .Thread(xControl.Name)
-							CType(xControl, RadioButton).Checked = x.DataValue("Checked")
+							xData = .Thread(xControl.Name)
+							CType(xControl, RadioButton).Checked = xData.DataValue("Checked")
 						End If
 					ElseIf TypeOf xControl Is ListView Then
 						LoadListView(vThread, xControl)

@@ -402,7 +402,7 @@ Namespace BelvoRo.VB
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function GetEncodeingFromByteArray(ByRef byts As Byte()) As System.Text.Encoding
-            Dim encoding1 As System.Text.Encoding
+            Dim detectedEncoding As System.Text.Encoding
             Dim length As Integer
             ' An empty array runs no loops and falls through to the final Else, which returns
             ' Nothing.
@@ -430,10 +430,10 @@ Namespace BelvoRo.VB
                 ' When no such zero byte is found, the result is Nothing, so callers must handle a
                 ' Nothing return.
                 If (nulCount > 0) Then
-                    encoding1 = System.Text.Encoding.Unicode
+                    detectedEncoding = System.Text.Encoding.Unicode
                 Else
                     'UTF32?
-                    encoding1 = Nothing
+                    detectedEncoding = Nothing
                 End If
                 'ISO-2022-JP判定
             Else
@@ -449,36 +449,36 @@ Namespace BelvoRo.VB
                         If byteValue2 >= 128 Then
                             ' ESC followed by a byte of 128 or more returns ASCII at once, without
                             ' checking the rest of the array.
-                            encoding1 = System.Text.Encoding.ASCII                 ' US-ASCII
+                            detectedEncoding = System.Text.Encoding.ASCII                 ' US-ASCII
                             GoTo Exit_For
                         End If
                         ' Each "length - n > i" test keeps the look-ahead index inside the array.
                         If length - 2 > i AndAlso byteValue2 = 36 AndAlso byts(i + 2) = 64 Then
-                            encoding1 = System.Text.Encoding.GetEncoding(50220)
+                            detectedEncoding = System.Text.Encoding.GetEncoding(50220)
                             GoTo Exit_For
                         End If
                         If length - 2 > i AndAlso byteValue2 = 36 AndAlso byts(i + 2) = 66 Then
-                            encoding1 = System.Text.Encoding.GetEncoding(50220)
+                            detectedEncoding = System.Text.Encoding.GetEncoding(50220)
                             GoTo Exit_For
                         End If
                         If length - 5 > i Then
                             If (byteValue2 = 38 AndAlso byts(i + 2) = 64 AndAlso byts(i + 3) = 27 AndAlso byts(i + 4) = 36 AndAlso byts(i + 5) = 66) Then
-                                encoding1 = System.Text.Encoding.GetEncoding(50220)
+                                detectedEncoding = System.Text.Encoding.GetEncoding(50220)
                                 GoTo Exit_For
                             End If
                         End If
                         If length - 3 > i AndAlso byteValue2 = 36 AndAlso byts(i + 2) = 40 AndAlso byts(i + 3) = 68 Then
-                            encoding1 = System.Text.Encoding.GetEncoding(50220)
+                            detectedEncoding = System.Text.Encoding.GetEncoding(50220)
                             GoTo Exit_For
                         End If
                         If length - 2 > i AndAlso byteValue2 = 40 Then
                             If byts(i + 2) = 66 OrElse byts(i + 2) = 74 Then
-                                encoding1 = System.Text.Encoding.GetEncoding(50220)
+                                detectedEncoding = System.Text.Encoding.GetEncoding(50220)
                                 GoTo Exit_For
                             End If
                         End If
                         If length - 2 > i AndAlso byteValue2 = 40 AndAlso byts(i + 2) = 73 Then
-                            encoding1 = System.Text.Encoding.GetEncoding(50220)
+                            detectedEncoding = System.Text.Encoding.GetEncoding(50220)
                             GoTo Exit_For
                         End If
                     End If
@@ -538,22 +538,22 @@ Namespace BelvoRo.VB
                 ' Each comparison uses strict "greater than". A tie, or a pure ASCII file where
                 ' all three counts are zero, returns Nothing.
                 If EUCJPCount > CP932Count AndAlso EUCJPCount > UTF8Count Then
-                    encoding1 = System.Text.Encoding.GetEncoding(51932)
+                    detectedEncoding = System.Text.Encoding.GetEncoding(51932)
                 ElseIf CP932Count > EUCJPCount AndAlso CP932Count > UTF8Count Then
-                    encoding1 = System.Text.Encoding.GetEncoding(932)
+                    detectedEncoding = System.Text.Encoding.GetEncoding(932)
                 ElseIf UTF8Count > EUCJPCount AndAlso UTF8Count > CP932Count Then
-                    Dim flag As Boolean = False   'BOM
+                    Dim hasBom As Boolean = False   'BOM
                     ' The BOM bytes themselves are also counted above as a 3-byte sequence. The
                     ' flag only decides whether the returned encoding writes a BOM.
-                    If length >= 3 AndAlso (byts(0) = &HEF And byts(1) = &HBB And byts(2) = &HBF) Then flag = True
-                    encoding1 = New System.Text.UTF8Encoding(flag)
+                    If length >= 3 AndAlso (byts(0) = &HEF And byts(1) = &HBB And byts(2) = &HBF) Then hasBom = True
+                    detectedEncoding = New System.Text.UTF8Encoding(hasBom)
                 Else
-                    encoding1 = Nothing
+                    detectedEncoding = Nothing
                 End If
             End If
 ' A match in the escape scan jumps here and skips the three counting loops.
 Exit_For:
-            Return encoding1
+            Return detectedEncoding
         End Function
 
 #Region " IDisposable の実装 "

@@ -247,11 +247,11 @@ Public Class FileSystemClass
                         ' Several patterns may be given separated by ";", e.g. "*.pdf;*.doc". Each
                         ' is matched with the VB Like operator on upper-cased text, so matching
                         ' ignores case.
-                        Dim vArr As String() = vFile.Split(";")
+                        Dim wPatterns As String() = vFile.Split(";")
 
-                        For Each vStr As String In vArr
+                        For Each wPattern As String In wPatterns
 
-                            If vFileName.ToUpper Like vStr.ToUpper Then
+                            If vFileName.ToUpper Like wPattern.ToUpper Then
 
                                 SetOptionOfDate(vFolder, vFileName)
 
@@ -285,7 +285,7 @@ Public Class FileSystemClass
             ' エラーメッセージの作成
             Dim lErrorCode As Integer
             ' エラーメッセージの組み立て
-            Dim moStringBupPath As New StringBuilder(255)
+            Dim wErrorMessage As New StringBuilder(255)
             lErrorCode = Marshal.GetLastWin32Error
 
             'エラーコード
@@ -293,11 +293,11 @@ Public Class FileSystemClass
 
                 ' With error code 0 the message buffer stays empty and only the path appears in
                 ' the text.
-                FormatMessage(FormatMessageOptions.FromSystem, IntPtr.Zero, lErrorCode, 0, moStringBupPath, moStringBupPath.Capacity, IntPtr.Zero)
+                FormatMessage(FormatMessageOptions.FromSystem, IntPtr.Zero, lErrorCode, 0, wErrorMessage, wErrorMessage.Capacity, IntPtr.Zero)
             End If
 
             ' メッセージの判定
-            Throw New Exception("ファイル検索でエラーが発生しました。" + moStringBupPath.ToString + "Path=""" + Path.Combine(vFolder, "*") + """")
+            Throw New Exception("ファイル検索でエラーが発生しました。" + wErrorMessage.ToString + "Path=""" + Path.Combine(vFolder, "*") + """")
 
         End If
 
@@ -366,14 +366,14 @@ Public Class FileSystemClass
             wOption = SearchOption.TopDirectoryOnly
         End If
 
-        Dim wArr As String() = vFile.Split(";")
+        Dim wPatterns As String() = vFile.Split(";")
 
         ' Each pattern is searched separately, so a file matching two patterns is added twice.
         ' Directory.GetFiles also lets a three-letter extension pattern such as "*.xls" match
         ' longer extensions such as ".xlsx".
-        For Each wFile As String In wArr
+        For Each wPattern As String In wPatterns
 
-            For Each wPath As String In Directory.GetFiles(vFolder, wFile, wOption)
+            For Each wPath As String In Directory.GetFiles(vFolder, wPattern, wOption)
                 Dim wThread As DataClass = mData.CreateThread("")
                 With wThread
                     .AddData(wPath, eProperty.FullPath)

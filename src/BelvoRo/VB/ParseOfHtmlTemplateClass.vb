@@ -224,15 +224,15 @@ Public Class ParseOfHtmlTemplateClass
                 mStLoopPath.Push("")
             ElseIf mAttribute.Exists("each") Then
                 If mData.ExistsOfPath(FileSystemClass.AddYen(mAttribute.DataValue("each"))) Then
-                    Dim l As Integer = CType(mStLoopStack.Peek, LoopStackData).count
+                    Dim lPassCount As Integer = CType(mStLoopStack.Peek, LoopStackData).count
                     ' For each-loops the condition is the number of items still to visit: with 3
                     ' items, pass 1 gives "3", pass 3 gives "1" and pass 4 gives "0", which
                     ' EventCon treats as false.
-                    CType(mStLoopStack.Peek, LoopStackData).condition = mData.ThreadOfPath(mAttribute.DataValue("each")).Count + 1 - l
+                    CType(mStLoopStack.Peek, LoopStackData).condition = mData.ThreadOfPath(mAttribute.DataValue("each")).Count + 1 - lPassCount
                     ' Every pass pushes one path, the last pass an empty one, which LOOP_END or the
                     ' skip below pops.
-                    If mData.ThreadOfPath(mAttribute.DataValue("each")).Count >= l Then
-                        mStLoopPath.Push(FileSystemClass.DelYen(mData.ThreadOfPath(mAttribute.DataValue("each")).ThreadOfNumber(l).GetPathOfKey("")))
+                    If mData.ThreadOfPath(mAttribute.DataValue("each")).Count >= lPassCount Then
+                        mStLoopPath.Push(FileSystemClass.DelYen(mData.ThreadOfPath(mAttribute.DataValue("each")).ThreadOfNumber(lPassCount).GetPathOfKey("")))
                     Else
                         mStLoopPath.Push("")
                     End If
@@ -690,8 +690,8 @@ Public Class ParseOfHtmlTemplateClass
         End If
 
     End Function
-    Private Function Match(ByVal vNumber As StringTokenizerOfHtmlTemplateClass.TokenDef) As Boolean
-        If vNumber = mToken.Def Then Return True
+    Private Function Match(ByVal vTokenDef As StringTokenizerOfHtmlTemplateClass.TokenDef) As Boolean
+        If vTokenDef = mToken.Def Then Return True
         Return False
     End Function
     Private Sub MoveNext()

@@ -409,20 +409,20 @@ Public Class TreeDBClass
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property ThreadOfNumber(ByVal aKey As Integer) As TreeDBClass
+    Public ReadOnly Property ThreadOfNumber(ByVal aIndex As Integer) As TreeDBClass
         Get
             Try
-                Return Me.Thread(Me.DataKeyOfNumber(aKey))
+                Return Me.Thread(Me.DataKeyOfNumber(aIndex))
             Catch ex As ArgumentException
                 ' DataKeyOfNumber returns "" past the last entry, which turns into the no-thread
                 ' message. Otherwise the entry exists but is not a thread, and the original
                 ' exception is rethrown.
-                If Me.DataKeyOfNumber(aKey) = "" Then
-                    Throw New Exception("ThreadOfNumber:スレッドが存在しません。Key:" & aKey & " CurrentPath:" & Me.mCurrentPath)
+                If Me.DataKeyOfNumber(aIndex) = "" Then
+                    Throw New Exception("ThreadOfNumber:スレッドが存在しません。Key:" & aIndex & " CurrentPath:" & Me.mCurrentPath)
                 End If
                 Throw ex
             Catch ex As Exception
-                Throw New Exception("ThreadOfNumber:" & ex.Message & "Key:" & aKey & " CurrentPath:" & Me.mCurrentPath)
+                Throw New Exception("ThreadOfNumber:" & ex.Message & "Key:" & aIndex & " CurrentPath:" & Me.mCurrentPath)
             End Try
         End Get
     End Property
@@ -759,19 +759,19 @@ Public Class TreeDBClass
     ''' <summary>
     ''' No番目のキーを削除します。
     ''' </summary>
-    ''' <param name="aKey"></param>
+    ''' <param name="aIndex"></param>
     ''' <remarks></remarks>
-    Public Sub RemoveDataOfNumber(ByVal aKey As Integer)
+    Public Sub RemoveDataOfNumber(ByVal aIndex As Integer)
         Try
             Dim pPath As String = Me.EscapeString(Me.mCurrentPath)
             Me.mSqlite.RunSeriesProcessing( _
             Sub()
                 Me.mSqlite.ReadOnce( _
-                "select itemkey from TreeData where itempath = " & pPath & " order by sortorder limit 1 offset " & CStr(aKey - 1), _
+                "select itemkey from TreeData where itempath = " & pPath & " order by sortorder limit 1 offset " & CStr(aIndex - 1), _
                 AddressOf UnBindCache, Nothing)
             End Sub)
         Catch ex As Exception
-            Throw New Exception("RemoveDataOfNumber:" & ex.Message & "No.:" & aKey & " CurrentPath:" & Me.mCurrentPath)
+            Throw New Exception("RemoveDataOfNumber:" & ex.Message & "No.:" & aIndex & " CurrentPath:" & Me.mCurrentPath)
         End Try
     End Sub
 
@@ -1331,13 +1331,13 @@ Public Class TreeDBClass
     )
         ' Columns already added by the sort arguments are not added twice. aItemNames is
         ' dereferenced, so callers pass a dictionary.
-        For Each pSortExArgument As String In aItemList
-            If aItemNames.Contains(pSortExArgument) = False Then
-                aItemNames.Add(pSortExArgument, pSortExArgument)
+        For Each pItemName As String In aItemList
+            If aItemNames.Contains(pItemName) = False Then
+                aItemNames.Add(pItemName, pItemName)
                 aItems.Add(
                         String.Format(
                             "(select itemvalue as {0} from TreeData where itempath = td1.itempath || td1.itemkey || '\' and itemkey = '{0}') as {0}",
-                            pSortExArgument
+                            pItemName
                     )
                 )
             End If
@@ -1560,13 +1560,13 @@ Public Class TreeDBClass
                 End If
             End If
 
-            Dim pFromPath2 As String = Left(Me.mCurrentPath, Len(Me.mCurrentPath) - 1)
-            Dim pToPath2 As String = Left(aToTreeDB.CurrentPath, Len(aToTreeDB.CurrentPath) - 1)
+            Dim pFromBasePath As String = Left(Me.mCurrentPath, Len(Me.mCurrentPath) - 1)
+            Dim pToBasePath As String = Left(aToTreeDB.CurrentPath, Len(aToTreeDB.CurrentPath) - 1)
 
-            Dim bFromPath As String = Me.EscapeString(pFromPath2 & pFromKeys(0))
+            Dim bFromPath As String = Me.EscapeString(pFromBasePath & pFromKeys(0))
             Dim bFromKey As String = Me.EscapeString(pFromKeys(1))
 
-            Dim bToPath As String = Me.EscapeString(pToPath2 & pToKeys(0))
+            Dim bToPath As String = Me.EscapeString(pToBasePath & pToKeys(0))
             Dim bToKey As String = Me.EscapeString(pToKeys(1))
 
             Me.mSqlite.RunSeriesProcessing(
@@ -1593,7 +1593,7 @@ Public Class TreeDBClass
 
                 ' Rows are read in sortorder so the copies appended to each level keep the source
                 ' order.
-                pFromPath = EscapeLike(pFromPath2 & aFromPath, "{0}%")
+                pFromPath = EscapeLike(pFromBasePath & aFromPath, "{0}%")
                 Me.mSqlite.Read( _
                 "select * from TreeData where itempath like " & pFromPath & " order by sortorder", _
                 Sub(args As BaseDatabase.EventArgsRead)
@@ -1601,12 +1601,12 @@ Public Class TreeDBClass
 
                     With args.Field
                         Dim pBundlePath As String = .GetString("itempath")
-                        Dim pFromPath3 = Regex.Escape(pFromPath2 & pFromKeys(0) & pFromKeys(1) & "\")
+                        Dim pFromPrefixPattern = Regex.Escape(pFromBasePath & pFromKeys(0) & pFromKeys(1) & "\")
 
                         ' Only the leading source prefix is replaced, with regex metacharacters in
                         ' the path escaped. With CurrentPath "\root\", from "\a\b\" and to "\c\",
                         ' "\root\a\b\x\" becomes "\root\c\x\".
-                        pBundlePath = Regex.Replace(pBundlePath, "^" & pFromPath3, pToPath2 & pToKeys(0) & pToKeys(1) & "\")
+                        pBundlePath = Regex.Replace(pBundlePath, "^" & pFromPrefixPattern, pToBasePath & pToKeys(0) & pToKeys(1) & "\")
 
                         bRecordExist = False
                         aToTreeDB.Sqlite.ReadOnce( _
@@ -1648,7 +1648,7 @@ Public Class TreeDBClass
     Public Function GetPathOfKey() As String
         Return Regex.Replace(Me.mCurrentPath, "^\\root\\", "\")
     End Function
-    Public Delegate Sub DelegateVisit(ByVal vObj As TreeDBClass)
+    Public Delegate Sub DelegateVisit(ByVal aTreeDb As TreeDBClass)
     Public Sub Accept(ByVal pDelegateVisit As DelegateVisit)
         Call pDelegateVisit(Me)
     End Sub
